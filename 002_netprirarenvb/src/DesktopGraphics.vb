@@ -42,8 +42,8 @@ Module DesktopGraphics
             Case 2
                 ' An answer that set a temporary skin leaves ANS at 1, so the next balloon first
                 ' restores the saved SEC skin.
-                If Skin_Data.ANS = 1 Then
-                    Skin_Data.ANS = 0
+                If Skin_Data.AnswerCode = 1 Then
+                    Skin_Data.AnswerCode = 0
                     Cmd_Skin(Skin_Data.SEC)
                 End If
                 If SE <> "" Then
@@ -78,8 +78,8 @@ Module DesktopGraphics
         If N = -2 Then
             Form2.Hide()
         ElseIf Form1.Visible = True Then
-            Form2.N = N
-            Form2.NN = 0
+            Form2.TimeoutTicks = N
+            Form2.ElapsedTicks = 0
             Form2.TextBox1.Text = Ans_Msg
             Form2.MsgWinPos()
             Form2.Show()
@@ -136,18 +136,18 @@ Module DesktopGraphics
                     SK_SC = Gini("SYSTEM", "SKIN", "", MSini)
                     Skin_Data.FileName = Gini(SK_SC, "FileName", "", Skin_FN)
                 End If
-                Skin_Data.FRX = CLng(Gini(SK_SC, "FRX", "0", Skin_FN))
-                Skin_Data.FRY = CLng(Gini(SK_SC, "FRY", "0", Skin_FN))
-                Skin_Data.FLX = CLng(Gini(SK_SC, "FLX", "0", Skin_FN))
-                Skin_Data.FLY = CLng(Gini(SK_SC, "FLY", "0", Skin_FN))
-                Skin_Data.IY = CLng(Gini(SK_SC, "IY", "0", Skin_FN))
-                Skin_Data.IW = CLng(Gini(SK_SC, "IW", "0", Skin_FN))
+                Skin_Data.FrameRightX = CLng(Gini(SK_SC, "FRX", "0", Skin_FN))
+                Skin_Data.FrameRightY = CLng(Gini(SK_SC, "FRY", "0", Skin_FN))
+                Skin_Data.FrameLeftX = CLng(Gini(SK_SC, "FLX", "0", Skin_FN))
+                Skin_Data.FrameLeftY = CLng(Gini(SK_SC, "FLY", "0", Skin_FN))
+                Skin_Data.ImageY = CLng(Gini(SK_SC, "IY", "0", Skin_FN))
+                Skin_Data.ImageWidth = CLng(Gini(SK_SC, "IW", "0", Skin_FN))
                 ' N = 0 marks the skin as temporary for one answer and keeps SEC unchanged; any
                 ' other N makes it the saved skin.
                 If N <> 0 Then
                     Skin_Data.SEC = SK_SC
                 Else
-                    Skin_Data.ANS = 1
+                    Skin_Data.AnswerCode = 1
                 End If
                 Form1.Form_View(Div_D_F_D(Skin_FN) & "\" & Skin_Data.FileName)
                 Form2.Re_WindPos()

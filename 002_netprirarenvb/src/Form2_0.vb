@@ -64,16 +64,16 @@ Public Class Form2_0
             picB = pic0
             TextBox1.Left = 8 'テキストボックスのxだけ（VB6は+16だった）！
             'メインウインドの左側に表示（バルーンのしっぽが右）
-            URx = CInt(ms_main.Form1.Left + msw + Skin_Data.FLX - Me.Width)
-            rec2.Y = CInt(ms_main.Form1.Top + Skin_Data.FLY - 34)
+            URx = CInt(ms_main.Form1.Left + msw + Skin_Data.FrameLeftX - Me.Width)
+            rec2.Y = CInt(ms_main.Form1.Top + Skin_Data.FrameLeftY - 34)
         Else
             pic0 = CType(resources.GetObject("picR.Image"), System.Drawing.Bitmap)
             pic0.MakeTransparent(pic0.GetPixel(0, 0))
             picB = pic0
             TextBox1.Left = 24 'テキストボックスのxだけ！
             'メインウインドの右側に表示（バルーンのしっぽが左）
-            URx = CInt(ms_main.Form1.Left + msw + Skin_Data.FRX)
-            rec2.Y = CInt(ms_main.Form1.Top + Skin_Data.FRY - 34)
+            URx = CInt(ms_main.Form1.Left + msw + Skin_Data.FrameRightX)
+            rec2.Y = CInt(ms_main.Form1.Top + Skin_Data.FrameRightY - 34)
         End If
         Me.Left = URx
         Me.Top = rec2.Y
@@ -108,8 +108,8 @@ Public Class Form2_0
     ''' </summary>
     Sub Wind_hide()
         'ミキサーの初回起動警告の場合...
-        If Skin_Data.ANS = 1 Then
-            Skin_Data.ANS = 0
+        If Skin_Data.AnswerCode = 1 Then
+            Skin_Data.AnswerCode = 0
             Cmd_Skin(Skin_Data.SEC, 1)
         End If
         Me.Hide()

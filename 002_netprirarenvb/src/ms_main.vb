@@ -247,7 +247,7 @@ Module ms_main
                                 Case "LINKIP", "LINKPORT", "MYPORT"
                                     Form1.udpc.Cmd_Set_Link(UCase(opt_setA(0)), opt_setA(1))
                                 Case "LL"
-                                    Form1.udpc.LL(opt_setA(1))
+                                    Form1.udpc.AddToLinkList(opt_setA(1))
                                 Case "CLIP"
                                     Cmd_Set("CLIP", opt_setA(1))
                                 Case "0" To "9"
