@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On 
 Module ms_media
 
-    Declare Function PlaySound Lib "winmm.dll" Alias "PlaySoundA" (ByVal lpszName As String, ByVal hModule As Integer, ByVal dwFlags As Integer) As Integer
+    Declare Function PlaySound Lib "winmm.dll" Alias "PlaySoundA" (<Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpszName As String, ByVal hModule As Integer, ByVal dwFlags As Integer) As Integer
 
     Public Sub PlayCdAudio(ByVal fnc As String)
         Dim Ans As String

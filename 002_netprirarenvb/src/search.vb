@@ -4,9 +4,9 @@ Imports System.Runtime.InteropServices
 Friend Module search
     Public Declare Function SearchPath Lib "KERNEL32" _
        Alias "SearchPathA" _
-       (ByVal lpPath As String, _
-        ByVal lpFileName As String, _
-        ByVal lpExtension As String, _
+       (<MarshalAs(UnmanagedType.LPStr)> ByVal lpPath As String, _
+        <MarshalAs(UnmanagedType.LPStr)> ByVal lpFileName As String, _
+        <MarshalAs(UnmanagedType.LPStr)> ByVal lpExtension As String, _
         ByVal nBufferLength As Integer, _
         ByVal lpBuffer As IntPtr, _
         ByVal lpFilePart As Integer) As Int32
