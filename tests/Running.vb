@@ -1,0 +1,146 @@
+Imports System.Threading
+Imports System.Windows.Forms
+
+''' <summary>
+''' The program started by ms_main.Main, as its user starts it, in a folder and an application
+''' domain of its own, so that each test meets a fresh start. Commands are typed into the command
+''' box and entered; the answer line is read back.
+''' </summary>
+Public Class Running
+    Inherits MarshalByRefObject
+
+    Public Folder As String
+    Private Failure As String
+
+    ''' <summary>
+    ''' Starts the program on an M_SYSTEM.INI holding these lines; with no Version line the start is
+    ''' a first start.
+    ''' </summary>
+    Public Shared Function Start(ByVal ParamArray IniLines() As String) As Running
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "run" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(dir)
+        File.WriteAllLines(Path.Combine(dir, "M_SYSTEM.INI"), IniLines)
+        Dim setup As AppDomainSetup = AppDomain.CurrentDomain.SetupInformation
+        setup.ShadowCopyFiles = "false"
+        Dim domain As AppDomain = AppDomain.CreateDomain(dir, Nothing, setup)
+        Dim r As Running = CType(domain.CreateInstanceAndUnwrap(GetType(Running).Assembly.FullName, GetType(Running).FullName), Running)
+        r.Boot(dir)
+        Return r
+    End Function
+
+    ''' <summary>
+    ''' The INI lines of a program that has started before, at this version.
+    ''' </summary>
+    Public Shared ReadOnly Property Started As String
+        Get
+            Return "[SYSTEM]" & vbCrLf & "Version=1.0"
+        End Get
+    End Property
+
+    Private Sub Boot(ByVal dir As String)
+        Folder = dir
+        Dim t As New Thread(Sub()
+                                Try
+                                    ms_main.Main(New String() {Win(Path.Combine(dir, "M_SYSTEM.INI"))})
+                                Catch ex As Exception
+                                    Failure = ex.ToString
+                                End Try
+                            End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.IsBackground = True
+        t.Start()
+        WaitStarted(True)
+    End Sub
+
+    ''' <summary>
+    ''' Waits until the main window polls, or until a message box waits for its user.
+    ''' </summary>
+    Public Sub WaitStarted(Optional ByVal OrDialog As Boolean = False)
+        Dim until As Date = Now.AddSeconds(20)
+        Do Until Now > until
+            If Failure IsNot Nothing Then Throw New Exception(Failure)
+            If OrDialog AndAlso Dialog() IsNot Nothing Then Exit Sub
+            If ms_main.Form1 IsNot Nothing AndAlso ms_main.Form1.Timer1.Enabled AndAlso ms_main.Form1.IsHandleCreated Then
+                Ui(Sub() Application.DoEvents())
+                Exit Sub
+            End If
+            Thread.Sleep(50)
+        Loop
+        Throw New TimeoutException("the program did not start")
+    End Sub
+
+    ''' <summary>
+    ''' A path as the program writes it, with backslashes.
+    ''' </summary>
+    Public Shared Function Win(ByVal p As String) As String
+        Return p.Replace("/", "\")
+    End Function
+
+    ''' <summary>
+    ''' A window open beside the main window and the balloon: a message box.
+    ''' </summary>
+    Private Function DialogForm() As Form
+        Dim forms(Application.OpenForms.Count - 1) As Form
+        CType(Application.OpenForms, ICollection).CopyTo(forms, 0)
+        Return forms.FirstOrDefault(Function(f) f IsNot Nothing AndAlso Not TypeOf f Is Form1_0 AndAlso Not TypeOf f Is Form2_0)
+    End Function
+
+    Public Function Dialog() As String
+        Dim f As Form = DialogForm()
+        Return If(f Is Nothing, Nothing, f.Text)
+    End Function
+
+    Public Sub CloseDialog()
+        Dim f As Form = DialogForm()
+        f.Invoke(New MethodInvoker(AddressOf f.Close))
+    End Sub
+
+    Public Sub Ui(ByVal a As MethodInvoker)
+        ms_main.Form1.Invoke(a)
+    End Sub
+
+    Public Sub Key(ByVal k As Keys)
+        Ui(Sub() GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(ms_main.Form1.TextBox1, New Object() {New KeyEventArgs(k)}))
+    End Sub
+
+    ''' <summary>
+    ''' Types the command into the command box and enters it; gives the answer line.
+    ''' </summary>
+    Public Function Type(ByVal Cmd As String) As String
+        Ui(Sub() ms_main.Form1.TextBox1.Text = Cmd)
+        Key(Keys.Enter)
+        Return Answer
+    End Function
+
+    Public ReadOnly Property Answer As String
+        Get
+            Dim a As String = Nothing
+            Ui(Sub() a = ms_main.Form1.TextBox2.Text)
+            Return a
+        End Get
+    End Property
+
+    Public ReadOnly Property CommandBox As String
+        Get
+            Dim a As String = Nothing
+            Ui(Sub() a = ms_main.Form1.TextBox1.Text)
+            Return a
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' A message as M_SYSTEM.MSG gives it, #A to #J filled in.
+    ''' </summary>
+    Public Function Msg(ByVal Key As String, ByVal ParamArray Defs() As String) As String
+        Dim w() As String = Key.Split("_"c)
+        Dim m As String = IniFile.Gini(w(0), Key.Substring(w(0).Length + 1), "", ms_main.MSGini)
+        For i As Integer = 0 To Defs.Length - 1
+            m = m.Replace("#" & Chr(65 + i), Defs(i))
+        Next
+        Return m
+    End Function
+
+    Public Function Ini(ByVal Sec As String, ByVal Key As String) As String
+        Return IniFile.Gini(Sec, Key, "", ms_main.MSini)
+    End Function
+End Class

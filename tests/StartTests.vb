@@ -1,0 +1,25 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class StartTests
+
+    <Fact>
+    Public Sub FirstStartWritesTheIniTellsSoAndAnswersSystemStart()
+        Dim p As Running = Running.Start()
+        Assert.NotNull(p.Dialog())
+        p.CloseDialog()
+        p.WaitStarted()
+        Assert.Equal("1.0", p.Ini("SYSTEM", "Version"))
+        Assert.True(File.Exists(Path.Combine(p.Folder, "M_SYSTEM.MSG")))
+        Assert.Equal(p.Msg("SYSTEM_START", "netprirarenvb", "1.0"), p.Answer)
+    End Sub
+
+    <Fact>
+    Public Sub EnteredCommandRunsAndHistoryRecallsIt()
+        Dim p As Running = Running.Start(Running.Started)
+        Assert.Equal(p.Msg("ELSE_ERR"), p.Type("NOSUCHWORD"))
+        Assert.Equal("", p.CommandBox)
+        p.Key(Windows.Forms.Keys.Up)
+        Assert.Equal("NOSUCHWORD", p.CommandBox)
+    End Sub
+
+End Class
