@@ -108,7 +108,8 @@ Public Class ms_net
             b = b + 1
         Loop Until b > 16
 
-        b = Client.Send(WolByte, WolByte.Length, "255.255.255.255", 9001)
+        ' The target is [SET] WOLIP of M_SYSTEM.INI, the broadcast address unless set.
+        b = Client.Send(WolByte, WolByte.Length, Gini("SET", "WOLIP", "255.255.255.255", MSini), 9001)
 
         Return 0
     End Function
