@@ -11,15 +11,24 @@ Public Class Running
 
     Public Folder As String
     Private Failure As String
+    Private Main As Thread
 
     ''' <summary>
     ''' Starts the program on an M_SYSTEM.INI holding these lines; with no Version line the start is
     ''' a first start.
     ''' </summary>
     Public Shared Function Start(ByVal ParamArray IniLines() As String) As Running
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "run" & Guid.NewGuid.ToString("N"))
+        Return Start(Path.Combine(Path.GetTempPath(), "run" & Guid.NewGuid.ToString("N")), IniLines)
+    End Function
+
+    ''' <summary>
+    ''' Starts the program again in a folder where it ran before, or in a new one.
+    ''' </summary>
+    Public Shared Function Start(ByVal dir As String, ByVal IniLines() As String) As Running
+        ' Started from the program's folder, as its user would.
+        Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
         Directory.CreateDirectory(dir)
-        File.WriteAllLines(Path.Combine(dir, "M_SYSTEM.INI"), IniLines)
+        If IniLines.Length > 0 Then File.WriteAllLines(Path.Combine(dir, "M_SYSTEM.INI"), IniLines)
         Dim setup As AppDomainSetup = AppDomain.CurrentDomain.SetupInformation
         setup.ShadowCopyFiles = "false"
         Dim domain As AppDomain = AppDomain.CreateDomain(dir, Nothing, setup)
@@ -39,16 +48,22 @@ Public Class Running
 
     Private Sub Boot(ByVal dir As String)
         Folder = dir
+        ' The module's window and balloon are made on the program's own thread, as when it starts.
+        Dim ready As New ManualResetEvent(False)
         Dim t As New Thread(Sub()
                                 Try
+                                    Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(ms_main).TypeHandle)
+                                    ready.Set()
                                     ms_main.Main(New String() {Win(Path.Combine(dir, "M_SYSTEM.INI"))})
                                 Catch ex As Exception
                                     Failure = ex.ToString
                                 End Try
                             End Sub)
+        Main = t
         t.SetApartmentState(ApartmentState.STA)
         t.IsBackground = True
         t.Start()
+        ready.WaitOne()
         WaitStarted(True)
     End Sub
 
@@ -68,6 +83,21 @@ Public Class Running
         Loop
         Throw New TimeoutException("the program did not start")
     End Sub
+
+    ''' <summary>
+    ''' Waits for the program to end: its Main has returned.
+    ''' </summary>
+    Public Function Debug() As String
+        Dim r As String = Main.ThreadState.ToString & " forms:"
+        For Each f As Form In Application.OpenForms
+            r &= " " & f.GetType.Name & "/" & f.Visible
+        Next
+        Return r & " " & Failure
+    End Function
+
+    Public Function Ended() As Boolean
+        Return Main.Join(10000)
+    End Function
 
     ''' <summary>
     ''' A path as the program writes it, with backslashes.
@@ -115,7 +145,7 @@ Public Class Running
     Public ReadOnly Property Answer As String
         Get
             Dim a As String = Nothing
-            Ui(Sub() a = ms_main.Form1.TextBox2.Text)
+            If Not ms_main.Form1.IsDisposed Then Ui(Sub() a = ms_main.Form1.TextBox2.Text)
             Return a
         End Get
     End Property
@@ -138,6 +168,33 @@ Public Class Running
             m = m.Replace("#" & Chr(65 + i), Defs(i))
         Next
         Return m
+    End Function
+
+    <Runtime.InteropServices.DllImport("libc")> Private Shared Function dup(ByVal fd As Integer) As Integer
+    End Function
+    <Runtime.InteropServices.DllImport("libc")> Private Shared Function dup2(ByVal fd As Integer, ByVal fd2 As Integer) As Integer
+    End Function
+    <Runtime.InteropServices.DllImport("libc")> Private Shared Function close(ByVal fd As Integer) As Integer
+    End Function
+    <Runtime.InteropServices.DllImport("libc", CharSet:=Runtime.InteropServices.CharSet.Ansi)> Private Shared Function open(ByVal path As String, ByVal flags As Integer, ByVal mode As Integer) As Integer
+    End Function
+
+    ''' <summary>
+    ''' Types the command, and gives what the stand-ins in stubs/ report of it on stderr.
+    ''' </summary>
+    Public Function Reports(ByVal Cmd As String) As String
+        Dim log As String = Path.Combine(Folder, "stderr.log")
+        Dim fd As Integer = open(log, &H241, &H1A4)
+        Dim saved As Integer = dup(2)
+        dup2(fd, 2)
+        close(fd)
+        Try
+            Type(Cmd)
+        Finally
+            dup2(saved, 2)
+            close(saved)
+        End Try
+        Return File.ReadAllText(log)
     End Function
 
     Public Function Ini(ByVal Sec As String, ByVal Key As String) As String
