@@ -430,7 +430,7 @@ Module PublicFunctions
     '------------------------------------------------------------------------------------------
 
     Public Sub PasteByClip(ByVal Txt As String, ByVal hWnd As IntPtr)
-        Dim clp As String = Clipboard.GetDataObject.GetData(GetType(String))
+        Dim clp As String = Clipboard.GetDataObject?.GetData(GetType(String))
         Clipboard.SetDataObject(Txt)
         ' &H302 is WM_PASTE, sent to the target window while Txt is on the clipboard.
         SendMessage(hWnd, &H302, 0, 0)

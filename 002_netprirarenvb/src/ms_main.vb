@@ -387,7 +387,7 @@ Module ms_main
                         Case 77
                             chk1 = Right("0" & Format(Month(Today), ""), 2)
                         Case 86
-                            chk1 = System.Windows.Forms.Clipboard.GetDataObject().GetData(GetType(String))
+                            chk1 = System.Windows.Forms.Clipboard.GetDataObject()?.GetData(GetType(String))
                         Case 82
                             chk1 = Format(Int(Rnd() * SetRND) + 1)
                             If SetFIG = 0 Then Exit Select
@@ -785,7 +785,7 @@ ErrH:
     Public Sub ClipExec()
         Dim chk() As String
         Dim chk2 As String
-        chk2 = System.Windows.Forms.Clipboard.GetDataObject().GetData(GetType(String))
+        chk2 = System.Windows.Forms.Clipboard.GetDataObject()?.GetData(GetType(String))
         If InStr(chk2, ":") <> 0 Then
             chk = Split(chk2, ":", 2)
             Select Case UCase(chk(0))
