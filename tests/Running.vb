@@ -150,6 +150,53 @@ Public Class Running
         End Get
     End Property
 
+    ''' <summary>
+    ''' Text that another program copies to the clipboard.
+    ''' </summary>
+    Public Sub Copy(ByVal Text As String)
+        Ui(Sub() Clipboard.SetDataObject(Text))
+    End Sub
+
+    Public Function Clip() As String
+        Dim a As String = Nothing
+        Ui(Sub() a = CStr(Clipboard.GetDataObject().GetData(GetType(String))))
+        Return a
+    End Function
+
+    ''' <summary>
+    ''' Files dropped on the command box.
+    ''' </summary>
+    Public Sub Drop(ByVal Files() As String)
+        Dim e As New DragEventArgs(New DataObject(DataFormats.FileDrop, Files), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)
+        Ui(Sub() GetType(Control).GetMethod("OnDragDrop", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(ms_main.Form1.TextBox1, New Object() {e}))
+    End Sub
+
+    ''' <summary>
+    ''' The message that the system sends to the window when its hot key is pressed.
+    ''' </summary>
+    Public Sub HotKey()
+        Ui(Sub() GetType(Form1_0).GetMethod("WndProc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(ms_main.Form1, New Object() {Message.Create(ms_main.Form1.Handle, &H312, New IntPtr(&H3E8), IntPtr.Zero)}))
+    End Sub
+
+    ''' <summary>
+    ''' Keys held down together on the X display, then let go.
+    ''' </summary>
+    Public Shared Sub Press(ByVal Keys As String)
+        Process.Start("xdotool", "keydown " & Keys).WaitForExit()
+        Thread.Sleep(400)
+        Process.Start("xdotool", "keyup " & Keys).WaitForExit()
+        Thread.Sleep(300)
+    End Sub
+
+    ''' <summary>
+    ''' The main window, reached from the test's own domain.
+    ''' </summary>
+    Public ReadOnly Property Window As Form1_0
+        Get
+            Return ms_main.Form1
+        End Get
+    End Property
+
     Public ReadOnly Property CommandBox As String
         Get
             Dim a As String = Nothing
