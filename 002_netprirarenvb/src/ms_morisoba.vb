@@ -15,7 +15,8 @@ Module ms_morisoba
         Dim tmth As Thread
         tmp = Split2(fnc, 1)
         Select Case UCase(tmp(0))
-            Case "1" To "500"
+            ' A number from 1 to 500, written as goCmd looks it up.
+            Case Format(Math.Min(Math.Max(Int(Val(tmp(0))), 1), 500))
                 setCmd(tmp(0), tmp(1))
                 MessageDefs(0) = tmp(0)
                 ShowAnswer("MORISOBA_REG", OkTone)
