@@ -197,6 +197,25 @@ Public Class Running
         End Get
     End Property
 
+    ''' <summary>
+    ''' The answer balloon beside the skinned window.
+    ''' </summary>
+    Public ReadOnly Property Balloon As Form2_0
+        Get
+            Return ms_main.Form2
+        End Get
+    End Property
+
+    Public ReadOnly Property BalloonText As String
+        Get
+            Return ms_main.Form2.TextBox1.Text
+        End Get
+    End Property
+
+    Public Sub DoubleClickBalloon()
+        Ui(Sub() GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(ms_main.Form2, New Object() {EventArgs.Empty}))
+    End Sub
+
     Public ReadOnly Property CommandBox As String
         Get
             Dim a As String = Nothing
