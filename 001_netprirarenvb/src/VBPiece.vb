@@ -149,6 +149,7 @@ Imports System.Threading
 
 		ret = ismSelect(pceN)
 		ret = ismUCWrite(hwptr, 6)
+		isPortInit2 = True
 
 		Thread.Sleep(200) 'Wait 0.2 sec
 
