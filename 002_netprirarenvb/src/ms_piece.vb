@@ -99,7 +99,8 @@ Public Class ms_piece
     Public Sub Load_Ali()
 
         BatT = IniFile.GiniKeyN2("BAT", MSini)
-        MaxBat = BatT.Length - 1
+        ' The number of aliases; an empty section comes back as one empty name.
+        MaxBat = If(BatT(0) = "", 0, BatT.Length)
     End Sub
 
     Public Sub pceLCD_err(ByVal Err_Str As String)
