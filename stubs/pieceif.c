@@ -22,7 +22,7 @@ static unsigned char mem[MEM_SIZE];
 static unsigned char ports[256];
 static unsigned char pending[256][3];
 static int npending, srf_sent, keys_fd = -1, queued;
-static char keys_line[64];
+static char keys_line[64], keys_path[4096];
 static struct timespec wave_end;
 
 static const char *setting(const char *name, const char *def)
@@ -51,7 +51,13 @@ static void read_keys(void)
 {
     char c;
     size_t l;
-    if (keys_fd < 0) keys_fd = open(setting("PIECE_KEYS", "piece_keys"), O_RDONLY | O_NONBLOCK);
+    const char *path = setting("PIECE_KEYS", "piece_keys");
+    if (keys_fd < 0 || strcmp(path, keys_path) != 0) {
+        if (keys_fd >= 0) close(keys_fd);
+        snprintf(keys_path, sizeof keys_path, "%s", path);
+        keys_line[0] = 0;
+        keys_fd = open(path, O_RDONLY | O_NONBLOCK);
+    }
     while (keys_fd >= 0 && read(keys_fd, &c, 1) == 1) {
         l = strlen(keys_line);
         if (c != '\n' && l < sizeof keys_line - 1) {
