@@ -41,15 +41,22 @@ Public Class PollTests
         Dim d As String = p.Folder
         If Now.Second > 50 Then Threading.Thread.Sleep((61 - Now.Second) * 1000)
         Dim hm As String = Format(Now, "HH:mm")
+        Dim minute As String = CStr(Now.Hour * 60 + Now.Minute)
         Assert.Equal(p.Msg("SET_TIMER-ADD", hm, "ECHO " & d & "/daily.txt x"), p.Type("SET TIMER " & hm & " ECHO " & d & "/daily.txt x"))
+        p.Type(".")
+        p.Ended()
+        ' The next start checks the minute at its first tick.
+        p = Running.Start(d, {})
+        Threading.Thread.Sleep(500)
+        Assert.True(File.Exists(d & "/daily.txt"))
+        Assert.Equal("ECHO " & d & "/daily.txt x", p.Ini("TIMER", minute))
         p.Type("SET TIMER1 " & hm & " ECHO " & d & "/once.txt x")
         p.Type(".")
         p.Ended()
         p = Running.Start(d, {})
         Threading.Thread.Sleep(500)
         Assert.True(File.Exists(d & "/once.txt"))
-        Assert.Equal("", p.Ini("TIMER", CStr(Now.Hour * 60 + Now.Minute)))
-        Assert.False(File.Exists(d & "/daily.txt"))
+        Assert.Equal("", p.Ini("TIMER", minute))
     End Sub
 
     <Fact>

@@ -35,6 +35,14 @@ Public Class ShellTests
         Assert.True(p.Ended())
         Assert.Equal("VER", p.Ini("SYSTEM", "HIS2"))
         Assert.Equal({"bye"}, File.ReadAllLines(d & "/end.txt"))
+        p = Running.Start(d, {})
+        p.Type("CD " & d)
+        p.Type("CLS")
+        p.Type("SMALL")
+        p.Window.Close()
+        Assert.True(p.Ended())
+        Assert.Equal("CLS", p.Ini("SYSTEM", "HIS2"))
+        Assert.Equal({"bye", "bye"}, File.ReadAllLines(d & "/end.txt"))
     End Sub
 
     <Fact>

@@ -11,6 +11,8 @@ Public Class StartTests
         Assert.Equal("1.0", p.Ini("SYSTEM", "Version"))
         Assert.True(File.Exists(Path.Combine(p.Folder, "M_SYSTEM.MSG")))
         Assert.Equal(p.Msg("SYSTEM_START", "netprirarenvb", "1.0"), p.Answer)
+        Assert.Equal("netprirarenvb Ver1.0 [--]", p.Window.Text)
+        Assert.True(p.Window.NotifyIcon1.Visible)
     End Sub
 
     <Fact>
