@@ -10,17 +10,18 @@
 #include <strings.h>
 #include <unistd.h>
 #include <sys/stat.h>
+#include "common.h"
 
 /* From the Mono runtime that loads this library: the program's own assembly. */
 extern void *mono_assembly_get_main(void) __attribute__((weak));
 extern void *mono_assembly_get_image(void *assembly) __attribute__((weak));
 extern const char *mono_image_get_filename(void *image) __attribute__((weak));
 
-static char *unix_path(const char *p)
+/* A copy of the path with slashes. */
+static char *unix_copy(const char *p)
 {
-    char *s = strdup(p ? p : ""), *c;
-    for (c = s; *c; c++)
-        if (*c == '\\') *c = '/';
+    char *s = strdup(p ? p : "");
+    unix_path(s);
     return s;
 }
 
@@ -38,7 +39,7 @@ typedef struct { char **line; int n; } ini_t;
 
 static int ini_read(const char *file, ini_t *ini)
 {
-    char *path = unix_path(file), buf[4096];
+    char *path = unix_copy(file), buf[4096];
     FILE *f = fopen(path, "r");
     free(path);
     ini->line = NULL;
@@ -55,7 +56,7 @@ static int ini_read(const char *file, ini_t *ini)
 
 static int ini_write(const char *file, ini_t *ini)
 {
-    char *path = unix_path(file);
+    char *path = unix_copy(file);
     FILE *f = fopen(path, "w");
     int i;
     free(path);
@@ -270,13 +271,13 @@ int SearchPathA(const char *path, const char *file, const char *ext, int buflen,
     const char *env = getenv("PATH");
     size_t l;
     if (!file || !*file) return 0;
-    name = unix_path(file);
+    name = unix_copy(file);
     if (ext && *ext && !strchr(strrchr(name, '/') ? strrchr(name, '/') : name, '.')) {
         name = realloc(name, strlen(name) + strlen(ext) + 1);
         strcat(name, ext);
     }
     if (path) {
-        dirs = unix_path(path);
+        dirs = unix_copy(path);
     } else {
         /* The program's folder, the current folder, then PATH. */
         char prog[4096] = "";

@@ -11,6 +11,7 @@
 #include <time.h>
 #include <unistd.h>
 #include <sys/stat.h>
+#include "common.h"
 
 #define MEM_SIZE 0x200000
 #define VBUFF 0x100000
@@ -29,12 +30,6 @@ static const char *setting(const char *name, const char *def)
 {
     const char *v = getenv(name);
     return v && *v ? v : def;
-}
-
-static void unix_path(char *s)
-{
-    for (; *s; s++)
-        if (*s == '\\') *s = '/';
 }
 
 static void push(int a, int b)

@@ -10,34 +10,10 @@
 #include <glob.h>
 #include <sys/stat.h>
 #include <sys/wait.h>
+#include "common.h"
 
 extern char **environ;
 extern int SearchPathA(const char *path, const char *file, const char *ext, int buflen, char *buf, void *filepart);
-
-static void unix_path(char *s)
-{
-    for (; *s; s++)
-        if (*s == '\\') *s = '/';
-}
-
-/* Splits the arguments at spaces outside double quotes, taking the quotes off. */
-static int split_args(char *s, char **argv, int max)
-{
-    int n = 0, quoted = 0;
-    char *out;
-    while (*s && n < max - 1) {
-        while (*s == ' ') s++;
-        if (!*s) break;
-        argv[n++] = out = s;
-        for (; *s && (quoted || *s != ' '); s++)
-            if (*s == '"') quoted = !quoted;
-            else *out++ = *s;
-        if (*s) s++;
-        *out = 0;
-    }
-    argv[n] = NULL;
-    return n;
-}
 
 int ShellExecuteA(void *hwnd, const char *op, const char *file, const char *params, const char *dir, int show)
 {
@@ -47,7 +23,7 @@ int ShellExecuteA(void *hwnd, const char *op, const char *file, const char *para
     if (!file || SearchPathA(NULL, file, NULL, sizeof prog, prog, NULL) <= 0) return 2;
     snprintf(args, sizeof args, "%s", params ? params : "");
     argv[0] = prog;
-    split_args(args, argv + 1, 255);
+    split_words(args, argv + 1, 255);
     fprintf(stderr, "shell32 stand-in: ShellExecuteA(%s, %s, %s, %s)\n", op ? op : "", prog, params ? params : "", dir ? dir : "");
     if (!getcwd(cwd, sizeof cwd)) cwd[0] = 0;
     if (dir && *dir) {

@@ -6,25 +6,16 @@
 #include <string.h>
 #include <unistd.h>
 #include <sys/wait.h>
+#include "common.h"
 
 int Unlha(void *hwnd, const char *cmdline, char *output, int size)
 {
-    char line[4096], *w[256], *s, *out, cmd[4200] = "", *argv[256];
-    int n = 0, argc = 0, quoted = 0, fd[2], status, got = 0, r, i;
+    char line[4096], *w[256], cmd[4200] = "", *argv[256];
+    int n, argc = 0, fd[2], status, got = 0, r, i;
     pid_t pid;
     snprintf(line, sizeof line, "%s", cmdline ? cmdline : "");
-    for (s = line; *s; s++)
-        if (*s == '\\') *s = '/';
-    for (s = line; *s && n < 255;) {
-        while (*s == ' ') s++;
-        if (!*s) break;
-        w[n++] = out = s;
-        for (; *s && (quoted || *s != ' '); s++)
-            if (*s == '"') quoted = !quoted;
-            else *out++ = *s;
-        if (*s) s++;
-        *out = 0;
-    }
+    unix_path(line);
+    n = split_words(line, w, 256);
     argv[argc++] = "lha";
     argv[argc++] = cmd;
     for (i = 0; i < n; i++) {

@@ -8,13 +8,13 @@
 #include <strings.h>
 #include <time.h>
 #include <unistd.h>
+#include "common.h"
 
 int PlaySoundA(const char *name, int module, int flags)
 {
-    char path[4096], *c;
+    char path[4096];
     snprintf(path, sizeof path, "%s", name ? name : "");
-    for (c = path; *c; c++)
-        if (*c == '\\') *c = '/';
+    unix_path(path);
     if (access(path, R_OK) != 0) {
         fprintf(stderr, "winmm stand-in: PlaySoundA(%s, flags %d): no such file\n", path, flags);
         return 0;
