@@ -40,7 +40,7 @@ Module DesktopGraphics
             Case 1
                 AnsText(N)
             Case 2
-                ' An answer that set a temporary skin leaves ANS at 1, so the next balloon first
+                ' An answer that set a temporary skin leaves AnswerCode at 1, so the next balloon first
                 ' restores the saved SEC skin.
                 If Skin_Data.AnswerCode = 1 Then
                     Skin_Data.AnswerCode = 0

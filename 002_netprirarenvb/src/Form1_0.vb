@@ -60,16 +60,12 @@ Public MustInherit Class Form1_0
         Dim Cmd As String = Nothing
         CheckFunctionKeys()
         If ClipFlg = 1 Then ClipExec()
-        ' The timer marks are read once a minute.
+        ' The timer marks are read once a minute; a TIMER1 mark (2) is cleared once it ran.
         If Format(Now, "HH:mm") <> Tmr_C Then
             Tmr_C = Format(Now, "HH:mm")
-            Select Case CheckTimer(Tmr_C, Cmd)
-                Case 1
-                    GoNext(Cmd)
-                Case 2
-                    GoNext(Cmd)
-                    MarkTimer(Tmr_C, "")
-            End Select
+            Dim rc As Integer = CheckTimer(Tmr_C, Cmd)
+            If rc <> 0 Then GoNext(Cmd)
+            If rc = 2 Then MarkTimer(Tmr_C, "")
         End If
         CheckRepeatPlayback()
         If AnswerType > 0 Then

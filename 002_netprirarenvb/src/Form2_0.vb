@@ -104,7 +104,7 @@ Public Class Form2_0
     End Sub
 
     ''' <summary>
-    ''' ANS is cleared before Cmd_Skin runs, so that call happens only once per flag.
+    ''' AnswerCode is cleared before Cmd_Skin runs, so that call happens only once per flag.
     ''' </summary>
     Sub Wind_hide()
         'ミキサーの初回起動警告の場合...
