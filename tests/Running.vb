@@ -129,9 +129,23 @@ Public Class Running
         ms_main.Form1.Invoke(a)
     End Sub
 
-    Public Sub Key(ByVal k As Keys)
-        Ui(Sub() GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(ms_main.Form1.TextBox1, New Object() {New KeyEventArgs(k)}))
+    Public Sub Key(ByVal k As Keys, Optional ByVal Wait As Boolean = True)
+        Dim press As MethodInvoker = Sub() GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(ms_main.Form1.TextBox1, New Object() {New KeyEventArgs(k)})
+        If Wait Then Ui(press) Else ms_main.Form1.BeginInvoke(press)
     End Sub
+
+    ''' <summary>
+    ''' Types and enters a command that opens a message box, and gives its title.
+    ''' </summary>
+    Public Function TypeToDialog(ByVal Cmd As String) As String
+        Ui(Sub() ms_main.Form1.TextBox1.Text = Cmd)
+        Key(Keys.Enter, False)
+        Dim until As Date = Now.AddSeconds(10)
+        Do While Dialog() Is Nothing And Now < until
+            Thread.Sleep(50)
+        Loop
+        Return Dialog()
+    End Function
 
     ''' <summary>
     ''' Types the command into the command box and enters it; gives the answer line.

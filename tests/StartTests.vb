@@ -24,4 +24,22 @@ Public Class StartTests
         Assert.Equal("NOSUCHWORD", p.CommandBox)
     End Sub
 
+    <Fact>
+    Public Sub WindowCommandsShowHideAndAnswer()
+        Dim p As Running = Running.Start(Running.Started)
+        Assert.Equal("hello", p.Type("ANS hello"))
+        Assert.Equal("", p.Type("CLS"))
+        Assert.Equal("netprirarenvb Version 1.0  DORNENIA-soft priraren", p.Type("VER"))
+        p.Type("HIDE")
+        Assert.False(p.Window.Visible)
+        p.Type("SHOW")
+        Assert.True(p.Window.Visible)
+        p.Type("SMALL")
+        Assert.Equal(Windows.Forms.FormWindowState.Minimized, p.Window.WindowState)
+        Assert.Equal("title", p.TypeToDialog("MBOX text title"))
+        p.CloseDialog()
+        Assert.Equal(p.Msg("SYSTEM_XYW"), p.Type("WRITE"))
+        Assert.NotEqual("", p.Ini("SYSTEM", "PX"))
+    End Sub
+
 End Class
