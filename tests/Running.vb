@@ -1,6 +1,3 @@
-Imports System.Threading
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' The program started by ms_main.Main, as its user starts it, in a folder and an application
 ''' domain of its own, so that each test meets a fresh start. Commands are typed into the command
