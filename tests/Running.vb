@@ -84,14 +84,6 @@ Public Class Running
     ''' <summary>
     ''' Waits for the program to end: its Main has returned.
     ''' </summary>
-    Public Function Debug() As String
-        Dim r As String = Main.ThreadState.ToString & " forms:"
-        For Each f As Form In Application.OpenForms
-            r &= " " & f.GetType.Name & "/" & f.Visible
-        Next
-        Return r & " " & Failure
-    End Function
-
     Public Function Ended() As Boolean
         Return Main.Join(10000)
     End Function
