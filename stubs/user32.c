@@ -1,8 +1,9 @@
 /* Stand-in for the Windows User32 library, built as User32, user32 and user32.dll.
  * GetAsyncKeyState reads the real key state of the X display; SendMessageA with WM_PASTE pastes
- * the clipboard into the text box of the handle, through the Mono runtime that runs the window.
- * RegisterHotKey, UnregisterHotKey, SetWindowPos, SystemParametersInfoA and ExitWindowsEx only
- * report on stderr what they were asked and answer success: nothing logs off or shuts down. */
+ * the clipboard into the text box of the handle, through the Mono runtime that runs the window;
+ * SetWindowPos activates the form of the handle unless its flags hold SWP_NOACTIVATE, and reports.
+ * RegisterHotKey, UnregisterHotKey, SystemParametersInfoA and ExitWindowsEx only report on
+ * stderr what they were asked and answer success: nothing logs off or shuts down. */
 #include <stdio.h>
 #include <X11/Xlib.h>
 #include <X11/keysym.h>
@@ -36,22 +37,28 @@ extern void *mono_class_get_parent(void *klass);
 extern void *mono_object_get_class(MonoObject *obj);
 extern MonoObject *mono_runtime_invoke(void *method, void *obj, void **params, MonoObject **exc);
 
-int SendMessageA(void *hwnd, int msg, int wparam, int lparam)
+/* Calls the method of that name, with no arguments, on the control behind the handle. */
+static void call_control(void *hwnd, const char *name)
 {
     void *forms, *klass, *method = NULL, *args[1] = {&hwnd};
     MonoObject *box, *exc = NULL;
+    /* Control.FromHandle(hwnd).name() */
+    if (!(forms = mono_image_loaded("System.Windows.Forms"))) return;
+    klass = mono_class_from_name(forms, "System.Windows.Forms", "Control");
+    box = mono_runtime_invoke(mono_class_get_method_from_name(klass, "FromHandle", 1), NULL, args, &exc);
+    if (!box || exc) return;
+    for (klass = mono_object_get_class(box); klass && !method; klass = mono_class_get_parent(klass))
+        method = mono_class_get_method_from_name(klass, name, 0);
+    if (method) mono_runtime_invoke(method, box, NULL, &exc);
+}
+
+int SendMessageA(void *hwnd, int msg, int wparam, int lparam)
+{
     if (msg != 0x302) {
         fprintf(stderr, "user32 stand-in: SendMessageA(%p, 0x%x, %d, %d)\n", hwnd, msg, wparam, lparam);
         return 0;
     }
-    /* WM_PASTE: Control.FromHandle(hwnd).Paste() */
-    if (!(forms = mono_image_loaded("System.Windows.Forms"))) return 0;
-    klass = mono_class_from_name(forms, "System.Windows.Forms", "Control");
-    box = mono_runtime_invoke(mono_class_get_method_from_name(klass, "FromHandle", 1), NULL, args, &exc);
-    if (!box || exc) return 0;
-    for (klass = mono_object_get_class(box); klass && !method; klass = mono_class_get_parent(klass))
-        method = mono_class_get_method_from_name(klass, "Paste", 0);
-    if (method) mono_runtime_invoke(method, box, NULL, &exc);
+    call_control(hwnd, "Paste"); /* WM_PASTE */
     return 0;
 }
 
@@ -70,6 +77,12 @@ int UnregisterHotKey(void *hwnd, int id)
 int SetWindowPos(void *hwnd, int after, int x, int y, int cx, int cy, int flags)
 {
     fprintf(stderr, "user32 stand-in: SetWindowPos(%p, after %d, flags 0x%x)\n", hwnd, after, flags);
+    /* Unless SWP_NOACTIVATE: Activate asks the window manager, where there is one; Focus gives the
+     * form's own control the keyboard back, as activation does on Windows. */
+    if (!(flags & 0x10)) {
+        call_control(hwnd, "Activate");
+        call_control(hwnd, "Focus");
+    }
     return 1;
 }
 

@@ -45,6 +45,9 @@ Public Class SkinTests
         Assert.Equal(160, w.picWidth)
         p.Type("SKIN red")
         Assert.Equal(New Rectangle(60, 100, 80, w.TextBox1.Height), w.TextBox1.Bounds)
+        ' The balloon moved with the new skin and showed again; the command box keeps the keyboard.
+        Threading.Thread.Sleep(300)
+        Assert.True(w.ContainsFocus)
         p.Type("VER")
         Assert.Equal(200, w.picWidth)
         p.Type("SET SKIN red")
