@@ -1,6 +1,7 @@
 /* Stand-in for the UNLHA32.DLL archiver library: Unlha hands its command line to Debian's lhasa
  * (lha) and gives back its exit code and its output. "command archive [folder\] [files]": a word
- * that ends in a backslash is the folder to extract to; switches (-x1, -r2 ...) are left out. */
+ * that ends in a backslash is the folder to extract to; switches (-x1, -r2 ...) are left out.
+ * "e" extracts without the archive's folders (lhasa's i), "x" with them. */
 #include <fcntl.h>
 #include <stdio.h>
 #include <string.h>
@@ -21,7 +22,7 @@ int Unlha(void *hwnd, const char *cmdline, char *output, int size)
     for (i = 0; i < n; i++) {
         size_t l = strlen(w[i]);
         if (w[i][0] == '-') continue;
-        if (!cmd[0]) snprintf(cmd, sizeof cmd, "%s%s", w[i], strchr("xe", w[i][0]) ? "f" : "");
+        if (!cmd[0]) snprintf(cmd, sizeof cmd, "%s%s", w[i], w[i][0] == 'e' ? "fi" : w[i][0] == 'x' ? "f" : "");
         else if (argc > 2 && l > 1 && w[i][l - 1] == '/') snprintf(cmd + strlen(cmd), sizeof cmd - strlen(cmd), "w=%s", w[i]);
         else if (argc < 255) argv[argc++] = w[i];
     }

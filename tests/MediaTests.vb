@@ -38,6 +38,9 @@ Public Class MediaTests
         Assert.Equal(p.Msg("LHA32_0"), p.Type("LHA l " & lzh))
         p.Type("LHA x " & lzh & " " & Running.Win(p.Folder) & "\")
         Assert.Equal("hello from lha" & vbLf, File.ReadAllText(p.Folder & "/hello.txt"))
+        Assert.True(File.Exists(p.Folder & "/a/sub/b.txt"))
+        p.Type("LHA e " & lzh & " " & Running.Win(p.Folder) & "\e\")
+        Assert.True(File.Exists(p.Folder & "/e/b.txt"))
         Assert.Equal(p.Msg("LHA32_ERR", "255"), p.Type("LHA x " & p.Folder & "/none.lzh"))
         File.Move("UNLHA32.DLL", "UNLHA32.OFF")
         Try
