@@ -70,6 +70,8 @@ Public Class CommandTests
         Dim p As Running = Running.Start(Running.Started)
         Assert.Equal(p.Msg("SET_ERR1", "FOO"), p.Type("SET foo bar"))
         Assert.Equal(p.Msg("SET_ERR2"), p.Type("SET foo"))
+        Assert.Equal(p.Msg("SET_ERR1", "F1"), p.Type("SET F1 ANS z"))
+        Assert.Equal(p.Msg("SET_ERR2"), p.Type("SET 10"))
         Assert.Equal(p.Msg("SET_F01-15-NONE", "", "F06"), p.Type("SET F06 /?"))
     End Sub
 

@@ -250,7 +250,7 @@ Module ms_main
                                     Form1.udpc.AddToLinkList(opt_setA(1))
                                 Case "CLIP"
                                     Cmd_Set("CLIP", opt_setA(1))
-                                Case "0" To "9"
+                                Case "0", "1", "2", "3", "4", "5", "6", "7", "8", "9"
                                     Cmd_Set(opt_setA(0), opt_setA(1))
                                 Case "RND"
                                     Cmd_Set("RND", opt_setA(1))
@@ -260,7 +260,7 @@ Module ms_main
                                     Cmd_Set("FPU", opt_setA(1))
                                 Case "GOTO"
                                     Cmd_Set("GOTO", opt_setA(1))
-                                Case "F01" To "F15"
+                                Case "F01", "F02", "F03", "F04", "F05", "F06", "F07", "F08", "F09", "F10", "F11", "F12", "F13", "F14", "F15"
                                     Cmd_Set(UCase(opt_setA(0)), opt_setA(1))
                                 Case "TIMER"
                                     Cmd_Set("TIMER", opt_setA(1))
@@ -286,9 +286,9 @@ Module ms_main
                             End Select
                         Else
                             Select Case UCase(opt_setA(0))
-                                Case "0" To "9"
+                                Case "0", "1", "2", "3", "4", "5", "6", "7", "8", "9"
                                     Cmd_Set(opt_setA(0), Nothing)
-                                Case "F01" To "F15"
+                                Case "F01", "F02", "F03", "F04", "F05", "F06", "F07", "F08", "F09", "F10", "F11", "F12", "F13", "F14", "F15"
                                     Cmd_Set(UCase(opt_setA(0)), Nothing)
                                 Case "SKIN"
                                     Cmd_Set("SKIN", "")
