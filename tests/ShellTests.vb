@@ -6,6 +6,8 @@ Public Class ShellTests
         Dim d As String = p.Folder
         p.Type("SH /usr/bin/touch sh.txt >" & d)
         p.Type("SUDO /usr/bin/touch sudo.txt >" & d)
+        Assert.Contains("ShellExecuteA(OPEN, /usr/bin/touch, , " & d & "\)", p.Reports("SH /usr/bin/touch >" & d))
+        Assert.Contains("ShellExecuteA(RUNAS, /usr/bin/touch, , " & d & "\)", p.Reports("SUDO /usr/bin/touch >" & d))
         p.Type("CD " & d)
         Assert.Equal(p.Msg("ELSE_ERR"), p.Type("touch normal.txt"))
         p.Type("/D")

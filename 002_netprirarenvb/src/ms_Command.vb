@@ -164,12 +164,12 @@ Module ms_shell
         Dim fnc2 As String() = Split2(fnc, 1)
         p = P_Yen(Div_D_F_D(fnc2(0)))
         ' A ">" marks the working directory, replacing the one taken from the program path. Left
-        ' drops the ">" and the character before it, so one character must come first: "a.txt
-        ' >C:\work" gives arguments "a.txt" and directory "C:\work\".
+        ' drops the ">" and the character before it: "a.txt >C:\work" gives arguments "a.txt" and
+        ' directory "C:\work\"; ">C:\work" alone gives no arguments.
         tmpINT = InStr(fnc2(1), ">")          '作業指定呼び出し
         If tmpINT <> 0 Then
             p = Mid$(fnc2(1), tmpINT + 1, Len(fnc2(1)))
-            fnc2(1) = Left(fnc2(1), tmpINT - 2)
+            fnc2(1) = Left(fnc2(1), If(tmpINT > 1, tmpINT - 2, 0))
             If Right(p, 1) <> "\" Then p = p & "\"
         End If
         ' ShellExecute returns a value above 32 on success.
@@ -189,7 +189,7 @@ Module ms_shell
         tmpINT = InStr(fnc2(1), ">")          '作業指定呼び出し
         If tmpINT <> 0 Then
             p = Mid$(fnc2(1), tmpINT + 1, Len(fnc2(1)))
-            fnc2(1) = Left(fnc2(1), tmpINT - 2)
+            fnc2(1) = Left(fnc2(1), If(tmpINT > 1, tmpINT - 2, 0))
             If Right(p, 1) <> "\" Then p = p & "\"
         End If
 
