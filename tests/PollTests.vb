@@ -43,6 +43,8 @@ Public Class PollTests
         Dim hm As String = Format(Now, "HH:mm")
         Dim minute As String = CStr(Now.Hour * 60 + Now.Minute)
         Assert.Equal(p.Msg("SET_TIMER-ADD", hm, "ECHO " & d & "/daily.txt x"), p.Type("SET TIMER " & hm & " ECHO " & d & "/daily.txt x"))
+        ' A TIMER1 at another minute of the same six leaves the daily timer daily.
+        p.Type("SET TIMER1 " & Format(Now.AddMinutes(If(Now.Minute Mod 6 = 5, -5, 1)), "HH:mm") & " ANS y")
         p.Type(".")
         p.Ended()
         ' The next start checks the minute at its first tick.

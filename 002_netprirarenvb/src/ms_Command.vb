@@ -397,9 +397,10 @@ Module ms_timer
                     Tmp5 = Tmp5 Or (2 ^ Tmp4)
                 End If
                 Mid(TimerData, Tmp3, 1) = Chr(Tmp5 + 35)
-                ' Clearing always clears both maps. When OnlyOne copies the character, the other
-                ' five minutes in its group take TimerData's bits too.
-                If OnlyOne Or fnc2 = "" Then Mid(TimerDayData, Tmp3, 1) = Chr(Tmp5 + 35)
+                ' TimerDayData changes only this minute's bit: set for TIMER1, cleared otherwise.
+                Tmp5 = Asc(Mid(TimerDayData, Tmp3, 1)) - 35
+                If OnlyOne And fnc2 <> "" Then Tmp5 = Tmp5 Or (2 ^ Tmp4) Else Tmp5 = Tmp5 And Not (2 ^ Tmp4)
+                Mid(TimerDayData, Tmp3, 1) = Chr(Tmp5 + 35)
                 Wini("TIMER", "DATA", TimerData, MSini)
                 Wini("TIMER", "DAT1", TimerDayData, MSini)
                 Wini("TIMER", Format$(Tmp1), fnc2, MSini)
