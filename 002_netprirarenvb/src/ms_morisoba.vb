@@ -66,8 +66,9 @@ Module ms_morisoba
         Thread.CurrentThread.IsBackground = True
         Do
             Res = client.Receive(Nothing)
+            ' The packet is handed to the window's thread, where the command may touch the window.
             If Res IsNot Nothing Then
-                chkData(Res)
+                Form1.BeginInvoke(New Action(Of Byte())(AddressOf chkData), Res)
             End If
             Application.DoEvents()
             If thMori = "stop" Then

@@ -114,6 +114,11 @@ Public Class ms_piece
     Private Sub piece_KeyPress(ByVal Sender As Object, _
             ByVal e As VBPiece.KeyPressEventArgs) _
             Handles piece.KeyPress
+        ' VBPiece raises the key on its polling thread; the key is handled on the window's.
+        If Form1.InvokeRequired Then
+            Form1.BeginInvoke(New Action(Of Object, VBPiece.KeyPressEventArgs)(AddressOf piece_KeyPress), Sender, e)
+            Exit Sub
+        End If
         Select Case mode
             Case "メイン"
                 Select Case e.KeyCode
