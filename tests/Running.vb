@@ -65,14 +65,15 @@ Public Class Running
     End Sub
 
     ''' <summary>
-    ''' Waits until the main window polls, or until a message box waits for its user.
+    ''' Waits until the main window has polled once (its first tick checks the timer for this
+    ''' minute), or until a message box waits for its user.
     ''' </summary>
     Public Sub WaitStarted(Optional ByVal OrDialog As Boolean = False)
         Dim until As Date = Now.AddSeconds(20)
         Do Until Now > until
             If Failure IsNot Nothing Then Throw New Exception(Failure)
             If OrDialog AndAlso Dialog() IsNot Nothing Then Exit Sub
-            If ms_main.Form1 IsNot Nothing AndAlso ms_main.Form1.Timer1.Enabled AndAlso ms_main.Form1.IsHandleCreated Then
+            If ms_main.Form1 IsNot Nothing AndAlso ms_main.Form1.Timer1.Enabled AndAlso ms_main.Form1.IsHandleCreated AndAlso ms_main.Tmr_C IsNot Nothing Then
                 Ui(Sub() Application.DoEvents())
                 Exit Sub
             End If
