@@ -49,14 +49,12 @@ Public Class PollTests
         p.Ended()
         ' The next start checks the minute at its first tick.
         p = Running.Start(d, {})
-        Threading.Thread.Sleep(500)
         Assert.True(File.Exists(d & "/daily.txt"))
         Assert.Equal("ECHO " & d & "/daily.txt x", p.Ini("TIMER", minute))
         p.Type("SET TIMER1 " & hm & " ECHO " & d & "/once.txt x")
         p.Type(".")
         p.Ended()
         p = Running.Start(d, {})
-        Threading.Thread.Sleep(500)
         Assert.True(File.Exists(d & "/once.txt"))
         Assert.Equal("", p.Ini("TIMER", minute))
     End Sub
