@@ -122,7 +122,8 @@ static int find_key(ini_t *ini, int start, int end, const char *key, char **valu
     return -1;
 }
 
-/* Copies a list of names, each ending in a NUL, and one more NUL after the last. */
+/* Copies a list of names, each ending in a NUL, and one more NUL after the last. A list that
+ * does not fit fills the buffer, its last name cut short, and gives size - 2. */
 static int put_list(char **names, int n, char *buf, int size)
 {
     int len = 0, i, l;
@@ -130,7 +131,8 @@ static int put_list(char **names, int n, char *buf, int size)
     for (i = 0; i < n; i++) {
         l = strlen(names[i]);
         if (len + l + 2 > size) {
-            buf[len] = buf[len + 1] = 0;
+            if (size - 2 > len) memcpy(buf + len, names[i], size - 2 - len);
+            buf[size - 2] = buf[size - 1] = 0;
             return size - 2;
         }
         memcpy(buf + len, names[i], l + 1);

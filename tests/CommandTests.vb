@@ -18,6 +18,17 @@ Public Class CommandTests
         File.Delete(d & "/out.txt")
         p.Type("LBAT " & d & "/run.bat stay")
         Assert.Equal({"stay", "not jumped", "differs", "end"}, File.ReadAllLines(d & "/out.txt"))
+        ' Named from the current folder: one with a folder jumps, one without runs in place.
+        Directory.CreateDirectory(d & "/sub")
+        File.Move(d & "/run.bat", d & "/sub/run.bat")
+        p.Type("CD " & d)
+        p.Type("LBAT sub/run.bat go")
+        p.Type("LBAT run.bat go")
+        Assert.Equal({"go", "end", "go", "end"}, File.ReadAllLines(d & "/sub/out.txt"))
+        ' Aliases whose names overflow the list's buffer: the ones read still run.
+        p = Running.Start({Running.Started, "[BAT]", "FIRST=""ECHO " & d & "/first.txt 1"""}.Concat(Enumerable.Range(100, 300).Select(Function(i) "ALIAS" & i & "=VER")).ToArray)
+        p.Type("FIRST")
+        Assert.Equal({"1"}, File.ReadAllLines(d & "/first.txt"))
     End Sub
 
     <Fact>

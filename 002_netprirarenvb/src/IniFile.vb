@@ -83,7 +83,8 @@ Public Class IniFile
     ''' <summary>
     ''' Splits a null-separated ANSI list into an array. b has Len + 1 elements, so the extra zero
     ''' ends the last name. Example: "ab\0cd\0" with Len 6 builds "ab\tcd\t\t", which is cut at the
-    ''' double tab to give {"ab", "cd"}.
+    ''' double tab to give {"ab", "cd"}. A list cut short by the buffer builds only one tab at its
+    ''' end, and gives the names it holds.
     ''' </summary>
     Private Shared Function Buf2StrH(ByVal pt As IntPtr, ByVal Len As Integer) As String()
         Dim i As Integer = 0, j As Integer = 0
@@ -101,7 +102,7 @@ Public Class IniFile
         Next
         ' An empty section or a missing file gives Len 0, which yields a single "" element.
         If Len > 0 Then
-            CNV_BUF = Left(CNV_BUF, InStr(CNV_BUF, vbTab & vbTab) - 1)
+            CNV_BUF = Left(CNV_BUF, InStr(CNV_BUF & vbTab, vbTab & vbTab) - 1)
             Buf2StrH = Split(CNV_BUF, vbTab)
         Else
             ReDim Buf2StrH(0)

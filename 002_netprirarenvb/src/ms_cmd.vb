@@ -170,9 +170,9 @@ L0:
             reader = New StreamReader(FN, System.Text.Encoding.Default)
 
             ' The working drive and folder are set to the batch file's own folder, so relative
-            ' paths inside it resolve there.
+            ' paths inside it resolve there. A batch named without a folder is in the current one.
             If Mid(FN, 2, 1) = ":" Then ChDrive(FN)
-            ChDir(Div_D_F_D(FN))
+            If Div_D_F_D(FN) <> "" Then ChDir(Div_D_F_D(FN))
 
             mode_Lbat = True
 
@@ -186,8 +186,9 @@ L0:
                         Case False
                             GoNext(s, True)
 
-                            ' The line just run started a jump. The file is reopened so the label
-                            ' can be searched for from the top.
+                            ' The line just run started a jump. The file is read again from the
+                            ' top, through its open stream, so the label can be searched for even
+                            ' when its path was relative to the folder left above.
                             If mode_Goto = True Then
                                 imsi += 1
 
@@ -202,8 +203,8 @@ L0:
                                     ShowAnswer("GOTO_LOOP", NgTone)    'GOTO処理が{0}回を超え異常終了しました
 
                                 Else
-                                    reader.Close()
-                                    reader = New StreamReader(FN, System.Text.Encoding.Default)
+                                    reader.BaseStream.Position = 0
+                                    reader = New StreamReader(reader.BaseStream, System.Text.Encoding.Default)
 
                                 End If
                             End If
