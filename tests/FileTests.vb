@@ -38,10 +38,13 @@ Public Class FileTests
         Assert.Equal(p.Msg("CONV_ERR2"), p.Type("CONV 1 a"))
         File.WriteAllText(d & "/a", "x")
         Assert.Equal(p.Msg("CONV_ERR1"), p.Type("CONV 256 " & d & "/a " & d & "/b"))
+        Assert.Equal(p.Msg("CONV_ERR1"), p.Type("CONV key " & d & "/a " & d & "/b"))
+        Assert.Equal(p.Msg("CONV_ERR2"), p.Type("CONV 1 " & d & "/none " & d & "/b"))
         Assert.False(File.Exists(d & "/b"))
         Assert.Equal(p.Msg("SEARCH_ERR", "nosuchprogram"), p.Type("WHICH nosuchprogram"))
         Assert.Equal(p.Msg("INI_ERR"), p.Type("INI X z.ini SEC KEY"))
         Assert.Equal(p.Msg("INI_ERR"), p.Type("INI R z.ini SEC KEY slot"))
+        Assert.Equal(p.Msg("INI_ERR"), p.Type("INI R z.ini SEC KEY 10"))
     End Sub
 
 End Class

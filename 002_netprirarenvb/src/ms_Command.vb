@@ -225,9 +225,10 @@ Module ms_shell
             ' RESNUM at -1.
             Select Case Asc(UCase(fnc2(0)))
                 Case 82 'R
-                    ' The fifth word is the SetD slot; only slots 0 to 9 get a reply below, and a
-                    ' non-numeric word gives the error reply.
+                    ' The fifth word is the SetD slot; only slots 0 to 9 are read, and any other
+                    ' slot or a non-numeric word gives the error reply.
                     If IsNumeric(fnc2(4)) Then RESNUM = Val(fnc2(4)) Else Exit Select
+                    If RESNUM < 0 Or RESNUM > 9 Then RESNUM = -1 : Exit Select
                     SetD(RESNUM) = Gini(fnc2(2), fnc2(3), "", fnc2(1))
                 Case 87 'W
                     If fnc2(3) <> "" Then

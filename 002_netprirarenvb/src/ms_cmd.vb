@@ -273,10 +273,11 @@ L0:
 
         arg = Split2(fnc, 2)
 
-        ' A non-empty third part means the key, the source and the target were all given.
-        If arg(2) <> "" Then
+        ' A non-empty third part means the key, the source and the target were all given; the
+        ' source must be there, and a key that is not a number is out of range.
+        If arg(2) <> "" AndAlso Dir(arg(1)) <> "" Then
             ShowAnswer("CONV_CHG", -1)                            'コンバートを行っています"
-            i = F_Conv(arg(0), arg(1), arg(2))
+            i = If(IsNumeric(arg(0)), F_Conv(arg(0), arg(1), arg(2)), 1)
 
             Select Case i
                 Case 0
