@@ -30,7 +30,7 @@ Module DesktopGraphics
             W = Split(Ans_Msg, "|")
             Ans_Msg = W(0)
             WAV = W(1)
-            If UBound(W) = 2 Then SE = W(2)
+            If UBound(W) >= 2 Then SE = W(2)
         End If
         D = CInt(Form1.Tag)
         Ans_Msg = Conv_MSG(Ans_Msg)

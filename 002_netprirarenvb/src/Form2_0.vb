@@ -56,6 +56,7 @@ Public Class Form2_0
 
         '位置修正が要求されたら、まずフォームを非表示に
         Me.Hide()
+        If picB IsNot Nothing Then picB.Dispose()
         'メインウインドの右にバルーン領域が有るかどうかの検査
         If ms_main.Form1.Right + Me.Width - 60 > rec.Right Then
             pic0 = CType(resources.GetObject("picL.Image"), System.Drawing.Bitmap)
@@ -124,14 +125,14 @@ Public Class Form2_0
     End Sub
 
     ''' <summary>
-    ''' ElapsedTicks is never reset here, so callers must set it below TimeoutTicks. When both are
-    ''' zero, every tick hides the balloon.
+    ''' ElapsedTicks is never reset here, so callers must set it below TimeoutTicks. A TimeoutTicks
+    ''' of zero or less never hides the balloon.
     ''' </summary>
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         If TimeoutTicks > 0 Then
             ElapsedTicks = ElapsedTicks + 1
         End If
-        If TimeoutTicks = ElapsedTicks Then
+        If TimeoutTicks > 0 And TimeoutTicks = ElapsedTicks Then
             TimeoutTicks = 0
             Wind_hide()
         End If
