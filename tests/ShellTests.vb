@@ -43,7 +43,7 @@ Public Class ShellTests
         p.Type("SMALL")
         p.Window.Close()
         Assert.True(p.Ended())
-        Assert.Equal("CLS", p.Ini("SYSTEM", "HIS2"))
+        Assert.Equal("SMALL", p.Ini("SYSTEM", "HIS2"))
         Assert.Equal({"bye", "bye"}, File.ReadAllLines(d & "/end.txt"))
     End Sub
 

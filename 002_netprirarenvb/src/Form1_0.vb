@@ -103,12 +103,13 @@ Public MustInherit Class Form1_0
     End Sub
 
     ''' <summary>
-    ''' Closing the window ends the program as "." does; Tag 0 keeps MainEnd from closing it again.
+    ''' Closing the window ends the program as a typed "." does, so the history saved from its second
+    ''' entry keeps the last command; Tag 0 keeps MainEnd from closing it again.
     ''' </summary>
     Private Sub Form1_0_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         If Tag <> 0 Then
             Tag = 0
-            Cmd_Exit("")
+            GoNext(".")
         End If
     End Sub
 
