@@ -25,6 +25,7 @@ Module ms_morisoba
                     Pass1 = Gini("MORISOBA", "PASS1", "", MSini)
                     Pass2 = Gini("MORISOBA", "PASS2", "", MSini)
                     If Pass1 <> "" Then
+                        thMori = "run"
                         tmth = New Thread(AddressOf WaitUdp_morisoba)
                         tmth.Start()
                         ShowAnswer("MORISOBA_START", OkTone)
@@ -87,6 +88,8 @@ Module ms_morisoba
         Dim ID As Integer
         Dim Cmd As Integer
 
+        ' A packet holds the four bytes of the id and two of the command number.
+        If DT.Length < 6 Then Exit Sub
         Pass1_BK = Crc.ComputeCrc(Pass1, Pass1.Length)
         Pass2_BK = Crc.ComputeCrc(Pass2, Pass2.Length)
 
