@@ -20,7 +20,7 @@ int LookupPrivilegeValueA(const char *system, const char *name, LUID *luid)
     return 1;
 }
 
-int AdjustTokenPrivileges(int token, int disable_all, TOKEN_PRIVILEGES *state, int length, TOKEN_PRIVILEGES previous, int returned)
+int AdjustTokenPrivileges(int token, int disable_all, TOKEN_PRIVILEGES *state, int length, TOKEN_PRIVILEGES *previous, int *returned)
 {
     fprintf(stderr, "advapi32 stand-in: AdjustTokenPrivileges(%d privilege, attributes %d)\n", state->count, state->attributes);
     return 1;

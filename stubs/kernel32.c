@@ -1,6 +1,7 @@
 /* Stand-in for the Windows KERNEL32 library, built as KERNEL32 and kernel32: real INI files
  * (GetPrivateProfileStringA, WritePrivateProfileStringA, GetPrivateProfileSectionNamesA),
- * SearchPathA (the program's folder, the current folder, then PATH) and SetDllDirectoryA.
+ * SearchPathA (the program's folder, the current folder, then PATH), SetDllDirectoryA and
+ * CloseHandle (for the advapi32 stand-in's token, which holds nothing to close).
  * Backslashes in paths are taken as slashes; section and key names match without regard to case. */
 #include <ctype.h>
 #include <dirent.h>
@@ -303,6 +304,11 @@ int SearchPathA(const char *path, const char *file, const char *ext, int buflen,
     if ((int)l + 1 > buflen) return l + 1;
     memcpy(buf, found, l + 1);
     return l;
+}
+
+int CloseHandle(int handle)
+{
+    return handle != 0;
 }
 
 int SetDllDirectoryA(const char *dir)

@@ -4,7 +4,8 @@ Imports System.Runtime.InteropServices
 Module WindowsExitNative
     Public Declare Function OpenProcessToken Lib "advapi32.dll" (ByVal ProcessHandle As IntPtr, ByVal DesiredAccess As Int32, ByRef TokenHandle As Int32) As Int32
     Public Declare Function LookupPrivilegeValue Lib "advapi32.dll" Alias "LookupPrivilegeValueA" (<MarshalAs(UnmanagedType.LPStr)> ByVal lpSystemName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpName As String, ByRef lpLuid As tagLUID) As Int32
-    Public Declare Function AdjustTokenPrivileges Lib "advapi32.dll" (ByVal TokenHandle As Int32, ByVal DisableAllPrivileges As Boolean, ByRef NewState As TOKEN_PRIVILEGES, ByVal BufferLength As Int32, ByVal PreviousState As TOKEN_PRIVILEGES, ByVal ReturnLength As Int32) As Int32
+    Public Declare Function AdjustTokenPrivileges Lib "advapi32.dll" (ByVal TokenHandle As Int32, ByVal DisableAllPrivileges As Boolean, ByRef NewState As TOKEN_PRIVILEGES, ByVal BufferLength As Int32, ByRef PreviousState As TOKEN_PRIVILEGES, ByRef ReturnLength As Int32) As Int32
+    Public Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Int32) As Int32
     Public Declare Function ExitWindowsEx Lib "user32.dll" (ByVal uFlags As Int32, ByVal dwReserved As Int32) As Int32
 
     Public Const TOKEN_QUERY = 8
@@ -58,6 +59,7 @@ Module WindowsExitNative
         ' DisableAllPrivileges is False, so only the listed privilege changes.
         rc = AdjustTokenPrivileges(TokenHandle, False, _
          tp, Len(newtp), newtp, ReturnLength)
+        rc = CloseHandle(TokenHandle)
         ' The flags may be combined, e.g. EWX_SHUTDOWN Or EWX_POWEROFF gives 9.
         rc = ExitWindowsEx(uFlags, 0)
         Return rc
