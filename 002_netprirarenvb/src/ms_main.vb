@@ -408,8 +408,8 @@ Module ms_main
                             chk1 = ConvText
                         Case 84
                             chk1 = ""
-                            yy = Environment.TickCount
-                            yy \= 1000
+                            ' The tick count runs on past Integer.MaxValue as an unsigned count.
+                            yy = (Environment.TickCount And &HFFFFFFFFL) \ 1000
                             zz = yy \ 86400
                             If zz > 0 Then
                                 chk1 &= Format(zz) & "日と"
@@ -569,8 +569,10 @@ Module ms_main
         Dim chk1, chk2 As Integer
         Dim chk3 As Integer
         Dim AA As String
-        chk1 = CType(Val(Gini("SYSTEM", "Version", "0.10", MSini)) * 100, Integer)
-        chk2 = CType(Val(Ver) * 100, Integer)
+        ' Major and minor are numbers of their own, so 1.10 comes after 1.9; "0.10" gives 10.
+        AA = Gini("SYSTEM", "Version", "0.10", MSini) & "."
+        chk1 = Val(Split(AA, ".")(0)) * 65536 + Val(Split(AA, ".")(1))
+        chk2 = Val(Split(Ver, ".")(0)) * 65536 + Val(Split(Ver, ".")(1))
         If chk1 < chk2 And chk1 <> 10 Then
             MSG_Add(MSGini)
             AA = "バージョンアップありがとうございます" & vbCr
@@ -738,6 +740,8 @@ Module ms_main
         KD = 0
         Return 1
 ErrH:
+        ' An error in the alias's own commands ends its run; only a missing alias gives 0.
+        If cc IsNot Nothing Then KD = 0 : Return 1
         Return 0
     End Function
     Public Sub Set_HotKey(ByVal fnc As String)

@@ -13,13 +13,13 @@ Friend Module search
 
     ''' <summary>
     ''' Looks FN up through the Windows search order and returns the full path, or an empty string
-    ''' when SearchPath returns zero.
+    ''' when SearchPath returns zero, or the larger size that a path too long for the buffer needs.
     ''' </summary>
     Public Function SCH_File(ByVal FN As String) As String
         Dim lpBuffer As IntPtr = Marshal.AllocHGlobal(255)
         Dim lngX As Long, ret As Long, file_path As String
         ret = SearchPath(vbNullString, FN, vbNullString, 255, lpBuffer, lngX)
-        If ret > 0 Then
+        If ret > 0 And ret < 255 Then
             file_path = Marshal.PtrToStringAnsi(lpBuffer)
         Else
             file_path = ""
