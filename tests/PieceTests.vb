@@ -85,20 +85,27 @@ Public Class PieceTests
         Dim piece As New VBPiece
         Dim keys As New List(Of Integer)
         AddHandler piece.KeyPress, Sub(s, e) keys.Add(e.KeyCode)
-        Assert.Equal(0, piece.pceInit(0))
-        Assert.True(piece.isInit)
         File.WriteAllText(d & "/note.txt", "for the device")
         Assert.Equal(0, piece.pceWriteFile(d & "/note.txt"))
-        Assert.Equal("for the device", File.ReadAllText(d & "/fs/note.txt"))
-        Assert.Equal(10001, piece.pceWriteFile(d & "/none.txt"))
+        Assert.False(piece.isInit)
+        Assert.Equal(0, piece.pceInit(0))
+        Assert.True(piece.isInit)
         piece.pceLCD.FillRectangle(Drawing.Brushes.Black, 0, 10, 128, 1)
         piece.pcePaint()
         Assert.Equal(10, CursorRow(d))
+        File.WriteAllText(d & "/note.txt", "for the device again")
+        Assert.Equal(0, piece.pceWriteFile(d & "/note.txt"))
+        Assert.Equal("for the device again", File.ReadAllText(d & "/fs/note.txt"))
+        Assert.Equal(10, CursorRow(d))
+        Assert.Equal(10001, piece.pceWriteFile(d & "/none.txt"))
         Using w As New BinaryWriter(File.Create(d & "/a.wav"))
             w.Write(New Byte(44 + 6 * 6400 - 1) {})
         End Using
         Dim t As Date = Now
-        piece.pceWavePlay(d & "/a.wav")
+        ' Another program reads the wave too.
+        Using New FileStream(d & "/a.wav", FileMode.Open, FileAccess.Read, FileShare.Read)
+            piece.pceWavePlay(d & "/a.wav")
+        End Using
         Assert.True((Now - t).TotalMilliseconds >= 150)
         Assert.False(piece.isWavePlay)
         Assert.Equal(0, piece.pcePortGet(2))

@@ -14,7 +14,7 @@ Module Example
         End If
         Console.WriteLine("init: ok")
 
-        ' Writing a file sets the link up again with a blank screen, so it comes before the paint.
+        ' Writing a file sets the link up again and paints the screen as it was.
         Dim fn As String = Path.Combine(Path.GetTempPath(), "example.txt")
         File.WriteAllText(fn, "A file for the device.")
         Console.WriteLine("write file: " & Piece.pceWriteFile(fn))

@@ -147,8 +147,10 @@ Imports System.Threading
 		Marshal.WriteByte(hwptr, 4, CByte(p4))
 		Marshal.WriteByte(hwptr, 5, CByte(p5))
 
-		ret = ismSelect(pceN)
-		ret = ismUCWrite(hwptr, 6)
+		SyncLock Timer1
+			ret = ismSelect(pceN)
+			ret = ismUCWrite(hwptr, 6)
+		End SyncLock
 		isPortInit2 = True
 
 		Thread.Sleep(200) 'Wait 0.2 sec
@@ -171,8 +173,10 @@ Imports System.Threading
 		' Command 3 asks for the port value; the reply arrives through the timer into GPD.
 		Marshal.WriteByte(hwptr, 0, &H3)
 		Marshal.WriteByte(hwptr, 1, CByte(port))
-		ret = ismSelect(pceN)
-		ret = ismUCWrite(hwptr, 6)
+		SyncLock Timer1
+			ret = ismSelect(pceN)
+			ret = ismUCWrite(hwptr, 6)
+		End SyncLock
 		' Spins until Timer1_Tick sees reply code 3. The timer must be running, so this only
 		' returns after pceInit.
 		Do While fWait = True
@@ -203,8 +207,10 @@ Imports System.Threading
 		Marshal.WriteByte(hwptr, 0, &H4)
 		Marshal.WriteByte(hwptr, 1, CByte(port))
 		Marshal.WriteByte(hwptr, 2, CByte(data))
-		ret = ismSelect(pceN)
-		ret = ismUCWrite(hwptr, 6)
+		SyncLock Timer1
+			ret = ismSelect(pceN)
+			ret = ismUCWrite(hwptr, 6)
+		End SyncLock
 
 		Thread.Sleep(200) 'Wait 0.2 sec
 
@@ -237,19 +243,22 @@ Imports System.Threading
 	Private Function pceWriteFile0(ByVal pcFn As String, ByVal pceFn As String) As Int32
 		Dim ret As Int32
 
-		ret = ismSelect(pceN)
-		' Polling is stopped during the transfer; afterwards the link is set up again and the
-		' screen redrawn.
-		isInit2 = False
+		' Polling is stopped during the transfer; afterwards a link that was set up is set up again
+		' and the screen redrawn. The lock waits for a poll that is running.
+		Dim wasInit As Boolean = isInit2
+		SyncLock Timer1
+			ret = ismSelect(pceN)
+			isInit2 = False
 
-		Timer1.Enabled = False
+			Timer1.Enabled = False
 
-		ret = ismPFFSWrite(pceFn, pcFn)
+			ret = ismPFFSWrite(pceFn, pcFn)
 
-		pceInitialize()
-
-		Timer1.Enabled = True
-		isInit2 = True
+			If wasInit AndAlso pceInitialize() = 0 Then
+				Timer1.Enabled = True
+				isInit2 = True
+			End If
+		End SyncLock
 		pcePaint()
 
 		pceWriteFile0 = ret
@@ -271,6 +280,7 @@ Imports System.Threading
 		eret = ismCmdR(RPointer, 2, RPointer, 2)
 
 		If eret = -1 Then
+			Marshal.FreeHGlobal(RPointer)
 			Exit Sub
 		End If
 
@@ -376,7 +386,8 @@ Imports System.Threading
 			If ret = 0 Then
 				hdata = Marshal.AllocHGlobal(12)
 
-				hPUC = Marshal.AllocHGlobal(28)
+				' A link set up again, after a file write, keeps its buffer and screen image.
+				If pceLCDimg Is Nothing Then hPUC = Marshal.AllocHGlobal(28)
 
 				'
 				'init buffer
@@ -392,9 +403,11 @@ Imports System.Threading
 
 
 				'1bit version
-				pceLCDimg = New Bitmap(WidthPx, 88)
-				pceLCD = Graphics.FromImage(pceLCDimg)
-				pceLCD.Clear(Color.White)
+				If pceLCDimg Is Nothing Then
+					pceLCDimg = New Bitmap(WidthPx, 88)
+					pceLCD = Graphics.FromImage(pceLCDimg)
+					pceLCD.Clear(Color.White)
+				End If
 
 
 				ret2 = ismUCOpen(hPUC)
@@ -410,6 +423,8 @@ Imports System.Threading
 				szstr = Cldata2(bdata)
 				If szstr = vbNullString Then
 					ret = -1
+					ret2 = ismUCClose()
+					ret2 = ismExitEx(pceN)
 				Else
 					vbuff_adr = CType(szstr, Int32)
 				End If
@@ -433,22 +448,25 @@ Imports System.Threading
 			Exit Sub
 		End If
 
-		Timer1.Enabled = False
-		isInit2 = False
-
-
 		Dim other As IntPtr
-		other = Marshal.AllocHGlobal(6)
+		' The lock waits for a poll that is running.
+		SyncLock Timer1
+			Timer1.Enabled = False
+			isInit2 = False
 
-		' Sent before closing so the device leaves the USB command mode started by pceInitialize.
-		Marshal.WriteByte(other, 0, &HFES)	'Return UC-CMD
 
-		ret = ismSelect(pceN)
-		ret = ismUCWrite(other, 6)
+			other = Marshal.AllocHGlobal(6)
 
-		ret = ismUCClose()
+			' Sent before closing so the device leaves the USB command mode started by pceInitialize.
+			Marshal.WriteByte(other, 0, &HFES)	'Return UC-CMD
 
-		ret = ismExitEx(pceN)
+			ret = ismSelect(pceN)
+			ret = ismUCWrite(other, 6)
+
+			ret = ismUCClose()
+
+			ret = ismExitEx(pceN)
+		End SyncLock
 
 		Marshal.FreeHGlobal(hDsp)
 		Marshal.FreeHGlobal(hPUC)
@@ -456,6 +474,7 @@ Imports System.Threading
 
 		pceLCDimg.Dispose()
 		pceLCD.Dispose()
+		pceLCDimg = Nothing
 
 	End Sub
 
@@ -470,10 +489,8 @@ Imports System.Threading
 		clrMode = ColorMode
 		ret = pceInitialize()
 
-		' Allocated whether or not initialization succeeded.
-		hDsp = Marshal.AllocHGlobal(128 * 88)
-
 		If ret = 0 Then
+			hDsp = Marshal.AllocHGlobal(128 * 88)
 			isInit2 = True
 			isWavePlay2 = False
 			fWait = True
@@ -498,7 +515,10 @@ Imports System.Threading
 		Do While isPaint = True
 		Loop
 
-		isPaint = True
+		' Taken while no poll runs, so the timer skips polling until the paint is done.
+		SyncLock Timer1
+			isPaint = True
+		End SyncLock
 
 		'
 		'1bit version
@@ -554,9 +574,11 @@ Imports System.Threading
 			Exit Sub
 		End If
 
-		isWavePlay2 = True
+		SyncLock Timer1
+			isWavePlay2 = True
+		End SyncLock
 
-		Dim fs As FileStream = New FileStream(FileName, FileMode.Open)
+		Dim fs As FileStream = New FileStream(FileName, FileMode.Open, FileAccess.Read)
 		' Skips the 44-byte canonical WAV header, so the data is taken as raw 16-bit PCM.
 		fs.Seek(44, SeekOrigin.Begin)
 
@@ -576,12 +598,12 @@ Imports System.Threading
 			End If
 
 			'Read data
-			fs.Read(data, 0, BUFFSIZE)
+			len = fs.Read(data, 0, BUFFSIZE)
 			' SEND header
 			PW.pData = StcP + headerSize
 
-			' 6400 bytes of 16-bit samples is 3200 samples.
-			PW.len_Renamed = 3200
+			' 6400 bytes of 16-bit samples is 3200 samples; the last block holds what was read.
+			PW.len_Renamed = len \ 2
 			PW.type = PW_TYPE_CONT Or PW_TYPE_16BITPCM
 			PW.stat = 0
 
@@ -645,20 +667,24 @@ Imports System.Threading
 	Private Sub Timer1_Tick(ByVal eventSender As Object, ByVal eventArgs As System.Timers.ElapsedEventArgs)
 		Dim isData As Int32
 
-		If (isWavePlay2 = False) And (isPaint = False) And (fWait = True) Then
-			pceGetPieceData()	'Always Post 4byte Length Packet
+		' One poll at a time, and none while a device command holds the lock.
+		SyncLock Timer1
+			If (isWavePlay2 = False) And (isPaint = False) And (fWait = True) Then
+				pceGetPieceData()	'Always Post 4byte Length Packet
 
-			' Code 1 carries a key in GPD(1); code 3 is the reply to pcePortGet and releases its
-			' wait.
-			Select Case GPD(0)
-				Case 1
-					isData = GPD(1)
-					If (isData <> 0) Then
-						RaiseEvent KeyPress(Me, New KeyPressEventArgs(isData))
-					End If
-				Case 3
-					fWait = False
-			End Select
+				' Code 1 carries a key in GPD(1); code 3 is the reply to pcePortGet and releases
+				' its wait.
+				Select Case GPD(0)
+					Case 1
+						isData = GPD(1)
+					Case 3
+						fWait = False
+				End Select
+			End If
+		End SyncLock
+		' Raised after the lock, so that a handler may call the device.
+		If (isData <> 0) Then
+			RaiseEvent KeyPress(Me, New KeyPressEventArgs(isData))
 		End If
 	End Sub
 
