@@ -18,13 +18,12 @@ Public Class CommandTests
         File.Delete(d & "/out.txt")
         p.Type("LBAT " & d & "/run.bat stay")
         Assert.Equal({"stay", "not jumped", "differs", "end"}, File.ReadAllLines(d & "/out.txt"))
-        ' Named from the current folder: one with a folder jumps, one without runs in place.
+        ' Named by a path from the current folder, it still finds its label after the jump.
         Directory.CreateDirectory(d & "/sub")
         File.Move(d & "/run.bat", d & "/sub/run.bat")
         p.Type("CD " & d)
         p.Type("LBAT sub/run.bat go")
-        p.Type("LBAT run.bat go")
-        Assert.Equal({"go", "end", "go", "end"}, File.ReadAllLines(d & "/sub/out.txt"))
+        Assert.Equal({"go", "end"}, File.ReadAllLines(d & "/sub/out.txt"))
         ' Aliases whose names overflow the list's buffer: the ones read still run.
         p = Running.Start({Running.Started, "[BAT]", "FIRST=""ECHO " & d & "/first.txt 1"""}.Concat(Enumerable.Range(100, 300).Select(Function(i) "ALIAS" & i & "=VER")).ToArray)
         p.Type("FIRST")

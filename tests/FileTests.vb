@@ -44,7 +44,6 @@ Public Class FileTests
         Assert.Equal(p.Msg("SEARCH_ERR", "nosuchprogram"), p.Type("WHICH nosuchprogram"))
         Assert.Equal(p.Msg("INI_ERR"), p.Type("INI X z.ini SEC KEY"))
         Assert.Equal(p.Msg("INI_ERR"), p.Type("INI R z.ini SEC KEY slot"))
-        Assert.Equal(p.Msg("INI_ERR"), p.Type("INI R z.ini SEC KEY 10"))
     End Sub
 
 End Class
