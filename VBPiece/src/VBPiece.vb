@@ -54,8 +54,8 @@ Imports System.Threading
 		Dim type As Byte
 		Dim resv As Int16
 		Dim pData As Int32
-		Dim len_Renamed As Int32
-		Dim next_Renamed As Int32
+		Dim len As Int32
+		Dim pNext As Int32
 		Dim pfEndProc As Int32
 	End Structure
 
@@ -271,7 +271,7 @@ Imports System.Threading
 
 		RPointer = Marshal.AllocHGlobal(4)
 
-		wbuf(0) = &H6S
+		wbuf(0) = &H6
 		wbuf(1) = ch
 
 		Marshal.Copy(wbuf, 0, RPointer, 4)
@@ -298,10 +298,10 @@ Imports System.Threading
 		RPointer = Marshal.AllocHGlobal(8)
 
 
-		ByteData(0) = &H7S
+		ByteData(0) = &H7
 		ByteData(1) = ch
 
-		ByteData(2) = adrs And &HFFS
+		ByteData(2) = adrs And &HFF
 		ByteData(3) = (adrs And &HFF00L) / &HFFL
 		ByteData(4) = (adrs And &HFF0000L) / &HFF00L
 		ByteData(5) = (adrs And &HFF000000) / &HFF0000L
@@ -352,7 +352,7 @@ Imports System.Threading
 	End Sub
 
 
-	Private Function Cldata2(ByRef DT As Array) As String
+	Private Function NumberText(ByRef DT As Array) As String
 		Dim enc As ASCIIEncoding = New ASCIIEncoding
 		Dim ret As String
 
@@ -362,7 +362,7 @@ Imports System.Threading
 			ret = ""
 		End If
 
-		Cldata2 = ret
+		NumberText = ret
 	End Function
 
 	Private Function pceInitialize() As Int32
@@ -420,7 +420,7 @@ Imports System.Threading
 				Marshal.Copy(hdata, bdata, 0, 12)
 				' The device replies with the video buffer address as ASCII decimal text; a reply
 				' not starting with a digit fails the init with -1.
-				szstr = Cldata2(bdata)
+				szstr = NumberText(bdata)
 				If szstr = vbNullString Then
 					ret = -1
 					ret2 = ismUCClose()
@@ -458,7 +458,7 @@ Imports System.Threading
 			other = Marshal.AllocHGlobal(6)
 
 			' Sent before closing so the device leaves the USB command mode started by pceInitialize.
-			Marshal.WriteByte(other, 0, &HFES)	'Return UC-CMD
+			Marshal.WriteByte(other, 0, &HFE)	'Return UC-CMD
 
 			ret = ismSelect(pceN)
 			ret = ismUCWrite(other, 6)
@@ -490,7 +490,7 @@ Imports System.Threading
 		ret = pceInitialize()
 
 		If ret = 0 Then
-			hDsp = Marshal.AllocHGlobal(128 * 88)
+			hDsp = Marshal.AllocHGlobal(WidthPx * 88)
 			isInit2 = True
 			isWavePlay2 = False
 			fWait = True
@@ -552,16 +552,12 @@ Imports System.Threading
 		Dim ret As Int32
 		Dim ret2 As Int32
 
-		Dim dataSize As Int32
 		Dim headerSize As Int32
 		Dim PW As PCEWAVEINFO
 		Dim len As Int32
-		Dim delay As Int32
-		Dim speed As Int32
 		Dim data(BUFFSIZE - 1) As Byte
 		Dim wp As IntPtr
 		Dim cwp As IntPtr
-		Dim cwpAdr As Int32
 		Dim StcP As Int32
 		Dim BLKofs As Int32
 		Dim BLK As Int32 = 0
@@ -603,20 +599,17 @@ Imports System.Threading
 			PW.pData = StcP + headerSize
 
 			' 6400 bytes of 16-bit samples is 3200 samples; the last block holds what was read.
-			PW.len_Renamed = len \ 2
+			PW.len = len \ 2
 			PW.type = PW_TYPE_CONT Or PW_TYPE_16BITPCM
 			PW.stat = 0
 
-			PW.next_Renamed = 0
+			PW.pNext = 0
 			ret = ismSelect(pceN)
 
 			'Copy header
 			Marshal.StructureToPtr(PW, wp, True)
 			' The header must reach device memory before the block is queued with ismWaveOut.
 			ismWriteMem(wp, StcP, headerSize)
-
-			speed = 400
-			cwpAdr = cwp.ToInt32()
 
 			'Send Write Cmd
 			BLKofs = PW.pData
