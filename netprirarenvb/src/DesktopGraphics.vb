@@ -22,7 +22,7 @@ Module DesktopGraphics
         Else
             Ans_Msg = fnc
         End If
-        Dim SE As String = ""
+        Dim SkinSec As String = ""
         Dim WAV As String = ""
         ' Message text may carry extras as "text|sound|skin"; the skin part is optional and parts
         ' after it are ignored.
@@ -30,7 +30,7 @@ Module DesktopGraphics
             W = Split(Ans_Msg, "|")
             Ans_Msg = W(0)
             WAV = W(1)
-            If UBound(W) >= 2 Then SE = W(2)
+            If UBound(W) >= 2 Then SkinSec = W(2)
         End If
         D = CInt(Form1.Tag)
         Ans_Msg = Conv_MSG(Ans_Msg)
@@ -46,8 +46,8 @@ Module DesktopGraphics
                     Skin_Data.AnswerCode = 0
                     Cmd_Skin(Skin_Data.SEC)
                 End If
-                If SE <> "" Then
-                    Cmd_Skin(SE, 0)
+                If SkinSec <> "" Then
+                    Cmd_Skin(SkinSec, 0)
                 End If
                 'ウィンドウ
                 AnsWind(N)

@@ -162,7 +162,7 @@ L0:
         Dim s As String
         Dim ss() As String
         Dim reader As StreamReader
-        Dim imsi As Integer
+        Dim gotoCount As Integer
 
         '起動
         If Dir(FN) <> "" Then
@@ -190,14 +190,14 @@ L0:
                             ' top, through its open stream, so the label can be searched for even
                             ' when its path was relative to the folder left above.
                             If mode_Goto = True Then
-                                imsi += 1
+                                gotoCount += 1
 
                                 ' Jumps are counted for the whole run and never reset on success.
                                 ' More than SetGOTO jumps abandons the jump and the run goes on
                                 ' from the next line.
-                                If imsi > SetGOTO Then
+                                If gotoCount > SetGOTO Then
                                     Goto_label = ""
-                                    imsi = 0
+                                    gotoCount = 0
                                     mode_Goto = False
                                     MessageDefs(0) = Format(SetGOTO)
                                     ShowAnswer("GOTO_LOOP", NgTone)    'GOTO処理が{0}回を超え異常終了しました

@@ -16,7 +16,7 @@ Module ms_main
     Public TextList As New ArrayList
     Public TextListExec As Boolean
     Public ConvText As String
-    Public CurrentPosition As Integer
+    Public LinkListening As Integer
     Private MaxBat As Integer
 
     Public AnswerType As Integer
@@ -69,7 +69,7 @@ Module ms_main
         Catch ex As Exception
         End Try
         Randomize()
-        CurrentPosition = 0
+        LinkListening = 0
         NowHis = 0
         OkTone = 3
         NgTone = 5

@@ -110,14 +110,14 @@ Module ms_morisoba
     Public Sub goCmd(ByVal N As Integer)
         Dim tmp As String
         Dim tmp2 As String()
-        Dim tmper As Double
+        Dim kind As Double
         tmp = Gini("MORISOBA", N.ToString, "", MSini)
         If tmp <> "" Then
             tmp2 = Split(tmp, " ", 2)
-            tmper = Val(tmp2(0))
-            If tmper = 1 Then
+            kind = Val(tmp2(0))
+            If kind = 1 Then
                 GoNext(tmp2(1), False)
-            ElseIf tmper = 2 Then
+            ElseIf kind = 2 Then
                 LoopCount = LoopCount + 1
                 If LoopCount < 500 Then
                     goCmd(Val(tmp2(1)))

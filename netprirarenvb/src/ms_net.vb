@@ -28,8 +28,8 @@ Public Class ms_net
                 RemotePort = Val(fnc2)
                 ShowAnswer("SET_LINKPORT", OkTone)
             Case "MYPORT"
-                If CurrentPosition = 0 Then
-                    CurrentPosition = 1
+                If LinkListening = 0 Then
+                    LinkListening = 1
                     Bind = Val(fnc2)
                     th = New Thread(AddressOf WaitUdp)
                     th.Start()
@@ -124,7 +124,7 @@ Public Class ms_net
         MessageDefs(0) = fnc
         MessageDefs(1) = RemoteHost
 
-        If CurrentPosition = 1 Then
+        If LinkListening = 1 Then
             MyHost = System.Net.Dns.GetHostName()
             For Each ip In System.Net.Dns.GetHostByName(MyHost).AddressList
                 If ip.AddressFamily = Sockets.AddressFamily.InterNetwork Then
@@ -164,7 +164,7 @@ Public Class ms_net
         Try
             listener = New UDPClient2(Bind)
         Catch ex As SocketException
-            CurrentPosition = 0
+            LinkListening = 0
             ShowAnswer("SET_MYPORT-ERR2", NgTone)
             Thread.CurrentThread.Abort()
         End Try

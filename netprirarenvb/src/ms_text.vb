@@ -6,7 +6,6 @@ Friend Module ms_text
         Dim FuncP As String
         Dim ArgP As String
 
-        Dim rnx As String
         Dim rc As Boolean = True
 
 
@@ -52,7 +51,6 @@ Friend Module ms_text
 
         FuncP = UCase(CMDP(0))
         ArgP = CMDP(1)
-        Dim rnx As String
         Dim flist As ArrayList
         Dim e As IEnumerator
         Dim r As String
