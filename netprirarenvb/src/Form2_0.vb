@@ -80,12 +80,12 @@ Public Class Form2_0
         Me.Top = rec2.Y
         Me.Show()
 
-        ' -1 is HWND_TOPMOST, which keeps the balloon above ordinary windows.
-        Call SetWindowPos(Me.Handle, -1, 0, 0, 0, 0, &H43) 'SWP_NOSIZE Or SWP_NOMOVE Or SWP_SHOWWINDOW
+        ' HWND_TOPMOST keeps the balloon above ordinary windows.
+        Call SetWindowPos(Me.Handle, HWND_TOPMOST, 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE Or SWP_SHOWWINDOW)
 
         ' This puts the main window directly behind the balloon, so the balloon stays in front of
         ' it.
-        Call SetWindowPos(ms_main.Form1.Handle, Me.Handle.ToInt32, 0, 0, 0, 0, &H43) 'SWP_NOSIZE Or SWP_NOMOVE Or SWP_SHOWWINDOW
+        Call SetWindowPos(ms_main.Form1.Handle, Me.Handle.ToInt32, 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE Or SWP_SHOWWINDOW)
 
         ' These bounds make later Timer2 ticks skip the move.
         BF_RC.X = ms_main.Form1.Left

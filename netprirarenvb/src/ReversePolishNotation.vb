@@ -27,7 +27,7 @@ Module ReversePolishNotation
 							Case "/" : d3 = d2 / d1
 							Case "^" : d3 = d2 ^ d1
 						End Select
-						setStack((d3))
+						setStack(d3)
 					Case Else
 						If IsNumeric(item) Then
 							setStack(CDbl(item))

@@ -310,9 +310,9 @@ Module ms_shell
         Cmd_Bye("")
         Dim hd As Integer
         Select Case UCase(fnc2(0))
-            Case "RESET" : hd = 2
-            Case "SHUTDOWN" : hd = 8
-            Case "LOGOFF" : hd = 0
+            Case "RESET" : hd = EWX_REBOOT
+            Case "SHUTDOWN" : hd = EWX_POWEROFF
+            Case "LOGOFF" : hd = EWX_LOGOFF
             ' EWE passes the second word as hex; an unknown word leaves hd at 0, the same as
             ' LOGOFF.
             Case "EWE" : hd = Val("&H" & fnc2(1))

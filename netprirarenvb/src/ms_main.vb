@@ -540,7 +540,7 @@ Module ms_main
         Dim BB() As String
         If e.Data.GetDataPresent(DataFormats.FileDrop) Then
             BB = e.Data.GetData(DataFormats.FileDrop)
-            If (CType(BB.Length, Integer) = 1) Then
+            If BB.Length = 1 Then
                 AA = BB(0)
                 If InStr(AA, " ") <> 0 Then AA = """" & AA & """"
             Else
@@ -612,7 +612,7 @@ Module ms_main
         AA = IniFile.GiniSec(MSG_DF)
         For XX1 = 0 To AA.Length - 1
             BB = IniFile.GiniKeyN(AA(XX1), MSG_DF)
-            For XX2 = 0 To CType(BB.Length - 1, Integer)
+            For XX2 = 0 To BB.Length - 1
                 DefMSG_Dat = Gini(AA(XX1), BB(XX2), "", MSG_DF)
                 UerMSG_Dat = Gini(AA(XX1), BB(XX2), "", UerMSG)
                 If UerMSG_Dat = "" Then
@@ -701,7 +701,7 @@ Module ms_main
         Dim NM8() As String
         BatchCollection = New Microsoft.VisualBasic.Collection
         NM8 = IniFile.GiniKeyN2("BAT", MSini)
-        MaxBat = CType(NM8.Length - 1, Integer)
+        MaxBat = NM8.Length - 1
         If MaxBat > -1 Then
             For xx = 0 To MaxBat
                 BatchCollection.Add(Gini("BAT", NM8(xx), "", MSini), NM8(xx))

@@ -65,7 +65,7 @@ Public Class ms_piece
             pceLCD_Header()
             p = (CurH - 1) \ 7
             For i = (p * 7 + 1) To (p * 7 + 7)
-                If i < 20 Then
+                If i < MaxHis Then
                     .pceLCD.DrawString(CommandHistory(i), pceFont, New System.Drawing.SolidBrush(Color.Black), 0, (i - p * 7) * pceFont.Height - 1)
                 End If
             Next
@@ -164,8 +164,8 @@ Public Class ms_piece
                         End If
                     Case &H4 'DOWN
                         CurH += 1
-                        If CurH > 19 Then
-                            CurH = 19
+                        If CurH > MaxHis - 1 Then
+                            CurH = MaxHis - 1
                         End If
                         If CommandHistory(CurH) = Nothing Then
                             CurH = CurH - 1
