@@ -39,11 +39,10 @@ Public Class IniFile
     ''' </summary>
     Public Shared Function Gini(ByVal SecN As String, ByVal KeyN As String, ByVal DefTxt As String, ByVal FN As String) As String
         Dim szIniBuf As New StringBuilder("", 256)
-        Dim lRet As Integer, readValue As String
+        Dim lRet As Integer
 
         lRet = GetPrivateProfileString(SecN, KeyN, DefTxt, szIniBuf, 256, FN)
-        readValue = szIniBuf.ToString
-        Return readValue
+        Return szIniBuf.ToString
     End Function
     Sub ini_Del_SecN(ByVal SecN As String, ByVal FN As String)
         ' A null key name removes the whole section.
@@ -89,7 +88,6 @@ Public Class IniFile
     Private Shared Function Buf2StrH(ByVal pt As IntPtr, ByVal Len As Integer) As String()
         Dim i As Integer = 0, j As Integer = 0
         Dim b(Len) As Byte
-        Dim cr As String = Chr(13)
         Dim CNV_BUF As String
 
         Marshal.Copy(pt, b, 0, Len)
@@ -105,7 +103,6 @@ Public Class IniFile
             CNV_BUF = Left(CNV_BUF, InStr(CNV_BUF & vbTab, vbTab & vbTab) - 1)
             Buf2StrH = Split(CNV_BUF, vbTab)
         Else
-            ReDim Buf2StrH(0)
             Buf2StrH = New String() {""}
         End If
     End Function

@@ -54,9 +54,7 @@ Module ms_main
         IniFile.Wini(SecN, KeyN, txt, FN)
     End Sub
     Public Function Gini(ByVal SecN As String, ByVal KeyN As String, ByVal DefTxt As String, ByVal FN As String) As String
-        Dim txt As String
-        txt = IniFile.Gini(SecN, KeyN, DefTxt, FN)
-        Return txt
+        Return IniFile.Gini(SecN, KeyN, DefTxt, FN)
     End Function
     '------------------------------------------------------------------------------------------------------------------主処理
     <STAThread()> _
