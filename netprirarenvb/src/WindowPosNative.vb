@@ -1,4 +1,4 @@
-Friend Module Module1
+Friend Module WindowPosNative
 
 
     ''' <summary>
